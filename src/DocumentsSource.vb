@@ -2359,16 +2359,16 @@ Public Class DocumentsSource
     Private Sub AppendTag(ByRef tlv As List(Of Byte), ByVal tag As String, ByVal value As String)
         ' The tag text is parsed as a decimal number and written as that character code, so "01"
         ' becomes byte 1 and "05" becomes byte 5.
-        tlv.AddRange(Text.Encoding.UTF8.GetBytes(ChrW(Convert.ToInt32(tag))))
+        tlv.AddRange(System.Text.Encoding.UTF8.GetBytes(ChrW(Convert.ToInt32(tag))))
         ' The length is the UTF-8 byte count of the value, written out as one character.
         ' Formatting it as hex and parsing it back gives the same number. Lengths up to 127 come
         ' out as a single byte: tag "04" with value "12.50" gives byte 4, then byte 5, then the
         ' five characters.
-        tlv.AddRange(Text.Encoding.UTF8.GetBytes(ChrW(Convert.ToInt32(Text.Encoding.UTF8.GetBytes(value).Length.ToString("x2"), 16))))
+        tlv.AddRange(System.Text.Encoding.UTF8.GetBytes(ChrW(Convert.ToInt32(System.Text.Encoding.UTF8.GetBytes(value).Length.ToString("x2"), 16))))
         ' Each character is encoded on its own, so the bytes added here total the length written
         ' on the line above.
         For Each chr As Char In value
-            tlv.AddRange(Text.Encoding.UTF8.GetBytes(chr))
+            tlv.AddRange(System.Text.Encoding.UTF8.GetBytes(chr))
         Next
     End Sub
 

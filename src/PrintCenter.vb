@@ -3,7 +3,9 @@ Imports Telbebex.Setup
 Imports Telbebex.Controls
 Imports Telbebex.Data
 Imports Telbebex.Resources
-Imports ExcelDocument
+Imports Telbebex.ExcelDocument
+Imports Telbebex.Documents.PrintCenter
+Imports Telbebex.Warehouse.Documents.PrintCenter
 Imports System.IO
 
 ''' <summary>

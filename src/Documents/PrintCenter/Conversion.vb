@@ -2,6 +2,7 @@ Imports System.Drawing.Printing
 Imports System.IO
 Imports System.Reflection
 Imports Telbebex.Common.CommonModule
+Imports TExternalElementType = Telbebex.PrintCenter.TExternalElementType
 
 Namespace Documents.PrintCenter
 
@@ -407,7 +408,7 @@ Namespace Documents.PrintCenter
 
         Private Sub AddDocument(ByVal entryKey As String, _
                                 ByVal documentName As String, _
-                                ByVal documentType As PrintCenter.TExternalElementType)
+                                ByVal documentType As Global.Telbebex.PrintCenter.TExternalElementType)
 
             ' The result is -1 when the key is not in EntryPoints.xml. This overload does not
             ' check that the template file exists.
@@ -439,7 +440,7 @@ Namespace Documents.PrintCenter
         Private Sub ChangeDocument(ByVal entryKey As String, _
                                 ByVal documentNameOld As String, _
                                 ByVal documentNameNew As String, _
-                                 ByVal documentTypeNew As Telbebex.Documents.PrintCenter.TExternalElementType)
+                                 ByVal documentTypeNew As Global.Telbebex.PrintCenter.TExternalElementType)
 
 
             Dim entryID As Integer = GetEntryID(entryKey)
@@ -462,7 +463,7 @@ Namespace Documents.PrintCenter
         Private Sub ChangeDocument(ByVal entryKey As String, _
                                    ByVal documentsOld As String(), _
                                    ByVal documentNameNew As String, _
-                                   ByVal documentTypeNew As Telbebex.Documents.PrintCenter.TExternalElementType)
+                                   ByVal documentTypeNew As Global.Telbebex.PrintCenter.TExternalElementType)
 
 
             Dim entryID As Integer = GetEntryID(entryKey)
@@ -627,7 +628,7 @@ Namespace Documents.PrintCenter
             Return result
         End Function
 
-        Private Sub AddDocument(ByVal entryID As Integer, ByVal documentPath As String, ByVal type As PrintCenter.TExternalElementType)
+        Private Sub AddDocument(ByVal entryID As Integer, ByVal documentPath As String, ByVal type As Global.Telbebex.PrintCenter.TExternalElementType)
             ' A missing template is not added. It is recorded in the conversion log instead.
             If File.Exists(FullPath(documentPath, type)) Then
                 Dim xRowDoc0 As DataRow = Nothing
@@ -747,7 +748,7 @@ Namespace Documents.PrintCenter
         ''' The folder under the application path depends on the template type. For any other type
         ''' the bare file name is returned.
         ''' </summary>
-        Private Function FullPath(ByVal fileName As String, ByVal type As PrintCenter.TExternalElementType) As String
+        Private Function FullPath(ByVal fileName As String, ByVal type As Global.Telbebex.PrintCenter.TExternalElementType) As String
             Dim result As String = String.Empty
             Dim sPath As String = m_config.ApplicationPath
 

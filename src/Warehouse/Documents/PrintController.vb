@@ -16,7 +16,7 @@ Partial Public Class PrintController
     ''' Stays False until loading finishes, so edits made by binding do not count as changes.
     ''' </summary>
     Private loadedFlag As Boolean
-    Private printCenter As PrintCenter
+    Private printCenter As Global.Telbebex.PrintCenter
     Private m_config As Configuration
     Private m_dbApp As Database
     Private sourceOperations As New BindingSource
@@ -45,10 +45,7 @@ Partial Public Class PrintController
             CommonModule.Busy(True)
             LocalizeControlsByLanguage()
             CommonModule.SetHelpKeyword(Me, Dictionary.GetResource("strHelpPrintController"))
-            dgOperations.DataSource = sourceOperations
-            dgDocuments.DataSource = sourceDocuments
-            dgPrinters.DataSource = sourcePrinters
-            printCenter = New PrintCenter(m_dbApp, m_config)
+            printCenter = New Global.Telbebex.PrintCenter(m_dbApp, m_config)
             printCenter.Load()
             printCenter.CheckForMissingDocuments()
             printCenter.CheckForMissingPrinters()
@@ -60,6 +57,9 @@ Partial Public Class PrintController
             sourceDocuments.DataMember = "Entry_Document"
             sourcePrinters.DataSource = sourceDocuments
             sourcePrinters.DataMember = "Document_Printer"
+            dgOperations.DataSource = sourceOperations
+            dgDocuments.DataSource = sourceDocuments
+            dgPrinters.DataSource = sourcePrinters
 
             ' The combo columns store the ID and show the Name from their lookup tables. The user
             ' column is bound to UserID.
@@ -170,9 +170,9 @@ Partial Public Class PrintController
         If Not suppressEvents AndAlso e.RowIndex > -1 Then
 
             Dim form As New DocumentSelectionForm(m_config)
-            Dim currentDocumentDetails As PrintCenter.DocumentDetails
+            Dim currentDocumentDetails As Global.Telbebex.PrintCenter.DocumentDetails
 
-            currentDocumentDetails = New PrintCenter.DocumentDetails()
+            currentDocumentDetails = New Global.Telbebex.PrintCenter.DocumentDetails()
             CommonModule.Busy(True)
 
             'Определя дали структурата да бъде разширена
@@ -184,7 +184,7 @@ Partial Public Class PrintController
                     ' grid. That grid allows only one selected row, so index 0 is the current
                     ' operation.
                     printCenter.AddDocument(DirectCast(form.SelectedDocument, _
-                                                       PrintCenter.DocumentDetails), _
+                                                       Global.Telbebex.PrintCenter.DocumentDetails), _
                                             CInt(dgOperations.SelectedRows(0).Cells("clnEntryID") _
                                                     .Value))
                     ' Adding leaves the placeholder row without a FilePath, so it is removed here.
@@ -201,7 +201,7 @@ Partial Public Class PrintController
                 form.SelectedDocument = currentDocumentDetails
                 If form.ShowDialog = DialogResult.OK Then
                     printCenter.EditDocument(DirectCast(form.SelectedDocument, _
-                                                        PrintCenter.DocumentDetails), mode)
+                                                        Global.Telbebex.PrintCenter.DocumentDetails), mode)
                 End If
             End If
             ' Apply is enabled even when the dialog was cancelled.
@@ -368,7 +368,7 @@ Partial Public Class PrintController
         If dgDocuments.SelectedRows.Count > 0 AndAlso _
            dgDocuments.SelectedRows(0).Cells("clnType").Value IsNot Nothing Then
             printCenter.Preview(CStr(dgDocuments.SelectedRows(0).Cells("clnFilePath").Value), _
-                                CType(dgDocuments.SelectedRows(0).Cells("clnTypeInv").Value, PrintCenter.TExternalElementType))
+                                CType(dgDocuments.SelectedRows(0).Cells("clnTypeInv").Value, Global.Telbebex.PrintCenter.TExternalElementType))
         End If
     End Sub
 

@@ -1,0 +1,352 @@
+Imports System.IO
+Imports Telbebex.Resources
+
+Namespace Common
+
+    ''' <summary>
+    ''' Types and helpers shared by the whole program. Several enums are known to the callers under
+    ''' more than one name; the aliases share one value.
+    ''' </summary>
+    Public Module CommonModule
+
+#Region "Enums"
+        ''' <summary>
+        ''' 0 is no style, 1..7 are the styles strDocStyle01..07, 8 is strSpecial. The five naming
+        ''' schemes of the callers are aliases of these values; -1 marks an unknown style.
+        ''' </summary>
+        Public Enum TDocStyles
+            dtUnknown = -1
+            dsUndefined = -1
+            [Default] = 0
+            Classic = 0
+            ColorStyle = 1
+            dtMonochrome = 1
+            dsNewDefault = 1
+            DesertYellow = 1
+            BlackAndWhiteStyle = 2
+            dtSketch = 2
+            dsNewBlue = 2
+            ForestGreen = 2
+            ElegantStyle = 3
+            dtSketchLines = 3
+            dsNewGreen = 3
+            VolcanoRed = 3
+            CorporateStyle = 4
+            dtTechnical = 4
+            dsNewRed = 4
+            TurquoiseBlue = 4
+            TechnicalStyle = 5
+            dtBrilliant = 5
+            dsNewDark = 5
+            NeutralGray = 5
+            VioletStyle = 6
+            dtMetallic = 6
+            dsNewLight = 6
+            Logo = 6
+            ModernStyle = 7
+            dtBlue = 7
+            dsNewGrey = 7
+            Matrix = 7
+            SpecialStyle = 8
+            dtSpecial = 8
+            dsSpecial = 8
+            Special = 8
+        End Enum
+
+        ''' <summary>
+        ''' No/None prints only, Email/SendEmail mails only, PrintAndEmail/SendEmailToPartner does
+        ''' both. Print is the state left after an email-only send.
+        ''' </summary>
+        Public Enum PrintAndSendEmail
+            No = 0
+            None = 0
+            Print = 1
+            Email = 2
+            SendEmail = 2
+            PrintAndEmail = 3
+            SendEmailToPartner = 3
+            SendEmailSilently = 4
+        End Enum
+
+        Public Enum TLanguage
+            lgBulgarian
+            lgRussian
+            Russian = lgRussian
+            lgUkrainian
+            lgMacedonian
+            lgItalian
+            lgSpanish
+            lgFrench
+            lgPortuguese
+            lgRomanian
+            lgGreek
+            cnGreek = lgGreek
+            lgArabic
+            lgGeorgian
+            lgCzech
+            lgLatvian
+            lgPolish
+            lgSerbian
+            lgTurkish
+            cnTurkish = lgTurkish
+            English
+            cnDutch
+        End Enum
+
+        Public Enum TCountry
+            Bulgaria
+            USA
+            Brasil
+            Colombia
+            Kenya
+            Zambia
+            Russia
+            Belarus
+            Kazakhstan
+            Armenia
+            Moldova
+            Greece
+            Macedonia
+            Canada
+            Ukraine
+            Serbia
+        End Enum
+
+        ''' <summary>
+        ''' Equal to the Entry IDs of the embedded EntryPoints.xml.
+        ''' </summary>
+        Public Enum TDocumentsTag
+            Purchase = 1
+            Sale
+            StockTaking
+            Waste
+            ManufacturingProduction
+            ComplexProduction
+            AutoProduction
+            Transfer
+            Writeoff
+            RequestForPurchase
+            Offer
+            Proforma
+            ConsignationGiving
+            SalesOnConsignment
+            ConsignmentReturn
+            Order
+            WarrantyCard
+            RefundReceipt
+            Invoice
+            IssuedDebitNote
+            IssuedCreditNote
+            ChangePrices
+            LotList
+            Pay
+            AdvancePayment
+            ReceivedInvoice
+            PurchaseAndReceivedInvoice
+            CashOrderCredit
+            CashOrderDebit
+            Revaluation
+            PriceChangeAfterPurchase
+            ReceivedCreditNote
+            ReceivedDebitNote
+            GroupPayments
+            InputControl
+            ReceivedConsignment
+            DeliveryOnReceivedConsignment
+            ReturnReceivedConsignment
+        End Enum
+
+        ''' <summary>
+        ''' Database codes of the OperType columns.
+        ''' </summary>
+        Public Enum TOperType
+            ReceiptSupplier = 1
+            Sale = 2
+            Waste = 3
+            Revision = 4
+            Production = 5
+            TransferBetweenStores = 6
+            TransferBetweenMOL = 7
+            WriteOffGood = 8
+            Offer = 9
+            Proforma = 10
+            ConsigGive = 11
+            Consignment = 12
+            Refund = 13
+            ReturnFromClient = 14
+            ReturnToSupplier = 15
+            ReceiptImport = 16
+            ReceiptProduction = 17
+            ConsumPermission = 18
+            WriteOffMaterialsByConsump = 19
+            WriteOffProductsByConsump = 20
+            AdvancePayment = 21
+            AdvanceReceiptFromSupplier = 22
+            AdvanceCreditNote = 23
+            AdvanceInvCreditNote = 24
+            AdvanceInvDebitNote = 25
+            ConsigReceiveFromSupplier = 26
+            ConsigReturnFromSuppler = 27
+        End Enum
+
+        ''' <summary>
+        ''' Database codes of documents.DocumentType.
+        ''' </summary>
+        Public Enum TDocumentType
+            InvoiceSales = 0
+            InvCreditNote = 1
+            InvDebitNote = 2
+            InvoiceOSS = 3
+            InvCreditNoteOSS = 4
+        End Enum
+
+        Public Enum TRevaluation
+            SubtractAmount
+            AddAmount
+            DivideByAmount
+            MultiplyByAmount
+            SubtractPercent
+            AddPercent
+            BySetPercent
+        End Enum
+
+        ''' <summary>
+        ''' paymenttypes.PaymentMethod - 1.
+        ''' </summary>
+        Public Enum TPaymentType
+            Debit = 0
+            Transfer = 1
+            Clearing = 2
+            Credit = 3
+        End Enum
+
+        ''' <summary>
+        ''' Numbered as TDBAccessType; -1 in the document cache means every database.
+        ''' </summary>
+        Public Enum DatabaseType
+            dbLocal = 0
+            dbInterbase = 1
+            dbMsaccess = 2
+            dbMySQL = 3
+        End Enum
+
+        Public Enum TDBAccessType
+            dbFirebirdClientSide = 0
+            dbInterbaseClientSide = 1
+            Msaccess = 2
+            dbMySQL = 3
+        End Enum
+
+        ''' <summary>
+        ''' The numbering of PrintCenter.TExternalElementType.
+        ''' </summary>
+        Public Enum TAttendanceDocumentType
+            adtCrystalDocument = 0
+            adtExcelDocument = 1
+            adtExternalApplication = 2
+            adtUserReportDocument = 3
+        End Enum
+
+        ''' <summary>
+        ''' dtUserDocument is PrintCenter.TDocumentAction.Choose.
+        ''' </summary>
+        Public Enum DocumentTypes
+            dtUserDocument = 2
+        End Enum
+
+        ''' <summary>
+        ''' PrintCenter.TDocumentAction.Print and Preview.
+        ''' </summary>
+        Public Enum DDPrintActions
+            dpaPrint = 0
+            dpaPreview = 1
+        End Enum
+#End Region
+
+#Region "Structures"
+        Public Structure TGroupResult
+            Public ID As Integer
+            Public Code As String
+        End Structure
+
+        Public Class TObjectRegistration
+            Public Property Company As String
+        End Class
+#End Region
+
+#Region "Email"
+        Public EmailProperties As New EmailFields
+        Public EmailTo As String
+        Public EmailQueue As New Queue(Of EmailFields)
+#End Region
+
+        ''' <summary>
+        ''' Shows or clears the wait cursor.
+        ''' </summary>
+        Public Sub Busy(ByVal value As Boolean)
+            Cursor.Current = If(value, Cursors.WaitCursor, Cursors.Default)
+        End Sub
+
+        ''' <summary>
+        ''' Ties the form's F1 help to the given keyword of the help index.
+        ''' </summary>
+        Public Sub SetHelpKeyword(ByVal form As Form, ByVal keyword As String)
+            Dim provider As New HelpProvider
+            provider.SetHelpKeyword(form, keyword)
+            provider.SetHelpNavigator(form, HelpNavigator.KeywordIndex)
+        End Sub
+
+        ''' <summary>
+        ''' The program's folder under the user's application data, created on first use.
+        ''' </summary>
+        Public Function GetApplicationDataPath() As String
+            Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Telbebex", "Warehouse Pro")
+            If Not Directory.Exists(folder) Then
+                Directory.CreateDirectory(folder)
+            End If
+            Return folder
+        End Function
+
+        ''' <summary>
+        ''' Rounds half away from zero.
+        ''' </summary>
+        Public Function MIRound(ByVal value As Double, ByVal digits As Integer) As Double
+            Return Math.Round(value, digits, MidpointRounding.AwayFromZero)
+        End Function
+
+        ''' <summary>
+        ''' The operation's name from the string table, under the key "strOper" and the member name.
+        ''' </summary>
+        Public Function GetOperationName(ByVal operType As TOperType) As String
+            Return Dictionary.GetResource("strOper" & operType.ToString())
+        End Function
+
+        ''' <summary>
+        ''' Escapes text for a quoted LIKE pattern of a DataView RowFilter: quotes are doubled and
+        ''' the wildcard and bracket characters are bracketed.
+        ''' </summary>
+        Public Function QualifyRowFilter(ByVal text As String) As String
+            Dim result As New System.Text.StringBuilder
+            For Each c As Char In text
+                Select Case c
+                    Case "'"c
+                        result.Append("''")
+                    Case "*"c, "%"c, "["c, "]"c
+                        result.Append("[").Append(c).Append("]")
+                    Case Else
+                        result.Append(c)
+                End Select
+            Next
+            Return result.ToString()
+        End Function
+
+        ''' <summary>
+        ''' Exports the report to a stream at position 0.
+        ''' </summary>
+        Public Function ExportCrystalReport(ByVal report As CrystalDecisions.CrystalReports.Engine.ReportDocument, ByVal format As CrystalDecisions.Shared.ExportFormatType) As Stream
+            Throw New NotImplementedException("Crystal report documents: issue 5")
+        End Function
+
+    End Module
+
+End Namespace

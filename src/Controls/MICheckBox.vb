@@ -1,0 +1,7 @@
+Namespace Controls
+
+    Public Class MICheckBox
+        Inherits CheckBox
+    End Class
+
+End Namespace

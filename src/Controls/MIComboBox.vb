@@ -1,0 +1,7 @@
+Namespace Controls
+
+    Public Class MIComboBox
+        Inherits ComboBox
+    End Class
+
+End Namespace

@@ -1,0 +1,7 @@
+Namespace Controls
+
+    Public Class MIGroupBox
+        Inherits GroupBox
+    End Class
+
+End Namespace

@@ -1,0 +1,7 @@
+Namespace Controls
+
+    Public Class MILabel
+        Inherits Label
+    End Class
+
+End Namespace

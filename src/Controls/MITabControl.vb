@@ -1,0 +1,7 @@
+Namespace Controls
+
+    Public Class MITabControl
+        Inherits TabControl
+    End Class
+
+End Namespace

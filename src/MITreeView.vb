@@ -1,0 +1,3 @@
+Public Class MITreeView
+    Inherits TreeView
+End Class
