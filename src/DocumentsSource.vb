@@ -1877,11 +1877,11 @@ Public Class DocumentsSource
                 j = count - (count \ 10 * 10)
                 Select Case j
                     Case 1
-                        retValue = retValue.Replace("дин рубль 00 копеек", "дно место")
+                        retValue = retValue.Replace("дин рубль ровно", "дно место")
                     Case 2, 3, 4
-                        retValue = retValue.Replace("рубля 00 копеек", "места")
+                        retValue = retValue.Replace("рубля ровно", "места")
                     Case Else
-                        retValue = retValue.Replace("рублей 00 копеек", "мест")
+                        retValue = retValue.Replace("рублей ровно", "мест")
                 End Select
             End If
 
