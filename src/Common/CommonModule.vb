@@ -344,7 +344,9 @@ Namespace Common
         ''' Exports the report to a stream at position 0.
         ''' </summary>
         Public Function ExportCrystalReport(ByVal report As CrystalDecisions.CrystalReports.Engine.ReportDocument, ByVal format As CrystalDecisions.Shared.ExportFormatType) As Stream
-            Throw New NotImplementedException("Crystal report documents: issue 5")
+            Dim exported As Stream = report.ExportToStream(format)
+            exported.Position = 0
+            Return exported
         End Function
 
     End Module
