@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports MySqlConnector
 
 Namespace Data
@@ -5,6 +6,8 @@ Namespace Data
     ''' <summary>
     ''' The program's database, reached through MySqlConnector. Values go as positional "?"
     ''' parameters. Each call opens its own pooled connection; a reader closes it with itself.
+    ''' The callers write SQL Server syntax; what MariaDB cannot read is rewritten when a command
+    ''' is made (see Rewrite).
     ''' </summary>
     Public Class Database
 
@@ -12,6 +15,18 @@ Namespace Data
             Access
             MySQL
         End Enum
+
+        ' A quoted literal ('' and backslash escapes inside); matched first and kept as it is.
+        Private Const Literal As String = "'(?:[^'\\]|\\.|'')*'"
+
+        Private Shared ReadOnly m_sqlServerSyntax As New Regex(Literal &
+            "|\[(?<name>[^\]]+)\]" &
+            "|CONVERT\(\s*char\s*,\s*(?<date>[^,()]+?)\s*,\s*(?<style>104|101)\s*\)" &
+            "|(?<varchar>\bAS\s+varchar\s*\(\s*\d+\s*\))", RegexOptions.IgnoreCase)
+
+        ' A function call joined to a literal with +, e.g. CAST(x AS char) + '%'.
+        Private Shared ReadOnly m_textJoin As New Regex(Literal &
+            "|(?<call>\b\w+\s*\((?>[^()']+|" & Literal & "|\((?<open>)|\)(?<-open>))*(?(open)(?!))\))\s*\+\s*(?<text>" & Literal & ")")
 
         Private ReadOnly m_connectionString As String
 
@@ -30,7 +45,7 @@ Namespace Data
 
         Private Function CreateCommand(ByVal sql As String, ByVal parameters() As Object) As MySqlCommand
             Dim connection As New MySqlConnection(m_connectionString)
-            Dim command As New MySqlCommand(sql, connection)
+            Dim command As New MySqlCommand(Rewrite(sql), connection)
             If parameters IsNot Nothing Then
                 For Each value As Object In parameters
                     command.Parameters.Add(New MySqlParameter With {.Value = If(value, DBNull.Value)})
@@ -83,6 +98,24 @@ Namespace Data
                 End Try
             End Using
         End Sub
+
+        ''' <summary>
+        ''' The SQL in MariaDB's syntax: [name] becomes `name`, CONVERT(char, date, 104) and
+        ''' (..., 101) become DATE_FORMAT in the same text (dd.MM.yyyy, MM/dd/yyyy), CAST(x AS
+        ''' varchar(n)) becomes CAST(x AS char) and call + 'text' becomes CONCAT(call, 'text').
+        ''' Quoted literals are left as they are.
+        ''' </summary>
+        Private Shared Function Rewrite(ByVal sql As String) As String
+            sql = m_sqlServerSyntax.Replace(sql,
+                Function(m As Match)
+                    If m.Groups("name").Success Then Return "`" & m.Groups("name").Value & "`"
+                    If m.Groups("varchar").Success Then Return "AS char"
+                    If Not m.Groups("date").Success Then Return m.Value
+                    Return String.Format("DATE_FORMAT({0}, '{1}')", m.Groups("date").Value, If(m.Groups("style").Value = "104", "%d.%m.%Y", "%m/%d/%Y"))
+                End Function)
+            Return m_textJoin.Replace(sql,
+                Function(m As Match) If(m.Groups("call").Success, String.Format("CONCAT({0}, {1})", m.Groups("call").Value, m.Groups("text").Value), m.Value))
+        End Function
 
         ''' <summary>
         ''' Escapes a value for a quoted SQL literal: quotes are doubled and backslashes escaped.
