@@ -1,4 +1,6 @@
 Imports System.Configuration
+Imports System.Globalization
+Imports System.Threading
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports Telbebex
@@ -14,6 +16,11 @@ Module Program
 
     Sub Main(ByVal args As String())
         Dim settings = ConfigurationManager.AppSettings
+        ' The program runs in its country's culture with a point as decimal separator, since the
+        ' print center writes amounts into its SQL as text.
+        Dim culture As CultureInfo = CType(CultureInfo.GetCultureInfo(settings("Culture")).Clone(), CultureInfo)
+        culture.NumberFormat.NumberDecimalSeparator = "."
+        Thread.CurrentThread.CurrentCulture = culture
         Dim db As New Data.Database(settings("ConnectionString"))
         Dim config As New Setup.Configuration(db) With {
             .Country = CType([Enum].Parse(GetType(TCountry), settings("Country")), TCountry),
