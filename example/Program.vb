@@ -26,6 +26,7 @@ Module Program
             .Country = CType([Enum].Parse(GetType(TCountry), settings("Country")), TCountry),
             .Language = CType([Enum].Parse(GetType(TLanguage), settings("Language")), TLanguage),
             .ActiveUserID = CInt(settings("ActiveUserID")),
+            .LogoName = settings("LogoName"),
             .SmtpHost = settings("SmtpHost"),
             .SmtpPort = CInt(settings("SmtpPort"))}
         Delegates.SetMDITempStatusWithColor = Sub(text As String, color As Color) Console.WriteLine(text)

@@ -34,4 +34,20 @@ Public Class AmountsInWordsTests
         Assert.Equal("один миллион двести тридцать четыре тысячи пятьсот шестьдесят семь рублей 89 копеек", Words(1234567.89, TLanguage.Russian, TCountry.Russia))
     End Sub
 
+    <Fact>
+    Public Sub RussianInvoicesSpellTheirLineCountInTheNote()
+        ' Invoice 100 + n holds sale 100 + n: n lines of one piece each, so the quantity is n too.
+        Dim counts As Integer() = {1, 3, 5, 11}
+        Dim db = DocumentsSourceTests.SampleDatabase(counts.SelectMany(Function(n) {
+            $"INSERT INTO documents (Acct, OperType, InvoiceNumber, DocumentType, InvoiceDate) VALUES ({100 + n}, 2, '{100 + n:D10}', 0, '2024-03-15')",
+            "INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, Qtty, PriceOut, CurrencyID, LotID, Date) VALUES " &
+            String.Join(", ", Enumerable.Repeat($"(2, {100 + n}, 1, 1, 1, 1, 1, 10, 1, 1, '2024-03-15')", n))}).ToArray())
+        Dim config = NewConfiguration(db)
+        config.Country = TCountry.Russia
+        Dim documents As New DocumentsSource(db, config)
+
+        Dim notes = counts.Select(Function(n) documents.GetInvoiceData(TOperType.Sale, (100 + n).ToString("D10"), False, 1, False).Tables("OperationHeader").Rows(0)("Note"))
+        Assert.Equal({"одно место|одна позиция", "три места|три позиции", "пять мест|пять позиций", "одиннадцать мест|одиннадцать позиций"}, notes)
+    End Sub
+
 End Class

@@ -12,7 +12,7 @@ Public Class DocumentsSourceTests
     ''' The rows every document needs (company, user, store, partners, goods, lots, currency,
     ''' payment type, the system row) and sale 1; then the given statements.
     ''' </summary>
-    Private Shared Function SampleDatabase(ParamArray statements() As String) As Database
+    Friend Shared Function SampleDatabase(ParamArray statements() As String) As Database
         Dim db = NewDatabase()
         For Each sql As String In {
             "INSERT INTO `system` (ID) VALUES (1)",

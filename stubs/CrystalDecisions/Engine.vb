@@ -9,7 +9,8 @@
 '     <Parameter Name="name" />                              (a parameter field)
 '   </Report>
 ' Text objects and tables are rendered in the file's order into a plain-text page of the data set
-' given to SetDataSource, read when the report is printed or exported.
+' given to SetDataSource, read when the report is printed or exported; a picture field (bytes)
+' shows as "[picture N bytes]".
 Imports System.IO
 Imports System.Text
 Imports CrystalDecisions.Shared
@@ -104,7 +105,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
         End Function
 
         ''' <summary>
-        ''' A line of column names, then a line a row; a table or column the source lacks stays empty.
+        ''' A line of column names, then a line a row; a table or column the source lacks stays empty,
+        ''' a picture shows as its size.
         ''' </summary>
         Private Sub RenderTable(ByVal page As StringBuilder, ByVal section As XElement)
             Dim tableName As String = CStr(section.Attribute("Name"))
@@ -112,7 +114,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Dim lines As New List(Of String()) From {columns}
             If m_source IsNot Nothing AndAlso m_source.Tables.Contains(tableName) Then
                 For Each row As DataRow In m_source.Tables(tableName).Rows
-                    lines.Add(columns.Select(Function(c) If(row.Table.Columns.Contains(c), row(c).ToString().Trim(), "")).ToArray())
+                    lines.Add(columns.Select(Function(c) If(Not row.Table.Columns.Contains(c), "", If(TypeOf row(c) Is Byte(), $"[picture {CType(row(c), Byte()).Length} bytes]", row(c).ToString().Trim()))).ToArray())
                 Next
             End If
             Dim widths As Integer() = Enumerable.Range(0, columns.Length).Select(Function(i) lines.Max(Function(l) l(i).Length)).ToArray()
