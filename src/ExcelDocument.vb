@@ -42,9 +42,9 @@ Public Class ExcelDocument : Implements IDisposable
 
                 Try
                     ' Uses an Excel instance that is already running if there is one. A
-                    ' COMException means none is registered, so a new one is started.
+                    ' COMException (under Mono a NotImplementedException) means none, so a new one is started.
                     m_xlsApp = Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
-                Catch e As Runtime.InteropServices.COMException
+                Catch e As Exception When TypeOf e Is Runtime.InteropServices.COMException OrElse TypeOf e Is NotImplementedException
                     m_xlsApp = New Microsoft.Office.Interop.Excel.Application
                 End Try
 

@@ -1,0 +1,128 @@
+Imports System.IO
+Imports Telbebex.Common
+Imports Telbebex.Common.CommonModule
+Imports Telbebex.Data
+Imports Excel = Microsoft.Office.Interop.Excel
+
+Public Class ExcelDocumentTests
+
+    ''' <summary>
+    ''' The test host runs from the SDK's folder, so the program's folder is the tests' output folder.
+    ''' </summary>
+    Private Shared ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    Private Shared ReadOnly Template As String = Path.Combine(ProgramFolder, "Templates", "templateProforma.xls")
+
+    <Fact>
+    Public Sub TheShippedTemplateGivesTheDetailsOfTheDefaultCache()
+        Dim cache As New DataSet
+        cache.ReadXml(GetType(PrintCenter).Assembly.GetManifestResourceStream("DefaultDocumentDetailsCache.xml"))
+        Dim row As DataRow = cache.Tables("Documents").Select("Path = 'templateProforma.xls'").Single()
+
+        Dim details = ExcelDocument.GetExcelDocumentDetails(Template, ExcelDocument.DocumentTypeStruct.All)
+
+        Assert.Equal({row("Name"), row("Group"), row("Description"), row("Country"), row("Author"), row("Path")},
+                     {details.Caption, details.Type, details.Description, details.Country, details.Author, details.FilePath})
+    End Sub
+
+    <Fact>
+    Public Sub ThePrefixAndTheExtensionChooseWhichFilesAreRead()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "telbebex-tests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim owners As String = Path.Combine(folder, "templateownerProforma.xls")
+        Dim local As String = Path.Combine(folder, "newlocal.xls")
+        Dim workbook2007 As String = Path.Combine(folder, "templateProforma.xlsx")
+        For Each copy As String In {owners, local, workbook2007}
+            File.Copy(Template, copy)
+        Next
+        Dim read = Function(file As String, type As ExcelDocument.DocumentTypeStruct)
+                       Dim details = ExcelDocument.GetExcelDocumentDetails(file, type)
+                       Return details.Caption & "|" & details.FilePath
+                   End Function
+
+        Assert.Equal("Proforma Invoice|templateProforma.xls", read(Template, ExcelDocument.DocumentTypeStruct.Templates))
+        Assert.Equal("|", read(Template, ExcelDocument.DocumentTypeStruct.OwnersOnly))
+        Assert.Equal("Proforma Invoice|templateownerProforma.xls", read(owners, ExcelDocument.DocumentTypeStruct.OwnersOnly))
+        Assert.Equal("|", read(owners, ExcelDocument.DocumentTypeStruct.Templates))
+        ' "loc" after the prefix: the caption is the first sheet's name.
+        Assert.Equal("Proforma|newlocal.xls", read(local, ExcelDocument.DocumentTypeStruct.All))
+        Assert.Equal("|", read(workbook2007, ExcelDocument.DocumentTypeStruct.All))
+    End Sub
+
+    <Theory>
+    <InlineData("Proform", TDocumentsTag.Proforma, "17")>
+    <InlineData("Invoice", TDocumentsTag.Invoice, "42")>
+    Public Sub PrintingAnEntryPrintsEachCopyWithTheOperationNumber(ByVal entryKey As String, ByVal entry As TDocumentsTag, ByVal number As String)
+        Dim seen As List(Of String) = Nothing
+        Using center As PrintCenter = NewCenter(entry, PrintCenter.TDocumentAction.Print, 3)
+            seen = Answering(Sub() center.Print(entryKey))
+        End Using
+
+        Assert.Empty(seen)
+        Dim printed As String() = Directory.GetFiles(Stubs.Printing.Printer.PrintedFolder, "Office - templateProforma - *")
+        Assert.Equal(3, printed.Length)
+        Assert.All(printed, Sub(file) Assert.EndsWith("PassParameter: " & number, IO.File.ReadAllText(file)))
+        Assert.Contains("PROFORMA INVOICE", IO.File.ReadAllText(printed(0)))
+    End Sub
+
+    <Fact>
+    Public Sub PreviewLeavesTheWorkbookOpenWithThePrintersInAHiddenSheet()
+        Using center As PrintCenter = NewCenter(TDocumentsTag.Proforma, PrintCenter.TDocumentAction.Preview, 2)
+            Assert.Empty(Answering(Sub() center.Print("Proform")))
+        End Using
+
+        Dim host As Excel.Application = Excel.Application.Running.Last()
+        Try
+            Assert.True(host.Visible)
+            Dim settings As Excel.Worksheet = host.Workbooks(1).Sheets.Single(Function(sheet) sheet.Name = "PrintSettings")
+            Assert.Equal(Excel.XlSheetVisibility.xlSheetHidden, settings.Visible)
+            Assert.Equal({"Office", "2"}, {settings.Cells(1, 1), settings.Cells(1, 2)})
+            Assert.False(Directory.Exists(Stubs.Printing.Printer.PrintedFolder))
+        Finally
+            host.Quit()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' SendMailTask is still a placeholder that throws (issue 7), so the queued mail stays in the
+    ''' queue; once it sends, this must read the mail at a test SMTP server instead.
+    ''' </summary>
+    <Fact>
+    Public Sub MailingExportsThePdfAsTheFirstAttachmentAndDeletesTheFile()
+        EmailQueue.Clear()
+        Using center As PrintCenter = NewCenter(TDocumentsTag.Proforma, PrintCenter.TDocumentAction.Print, 1)
+            Assert.Empty(Answering(Sub() center.Print("Proform", PrintAndSendEmail.Email)))
+        End Using
+
+        Dim attachment As EmailFields.Attachment = EmailQueue.Single().Attachments(0)
+        Assert.Equal("Proforma Invoice 0000000017.pdf", attachment.FileName)
+        Dim pdf As String = New StreamReader(attachment.Stream).ReadToEnd()
+        Assert.StartsWith("%PDF-", pdf)
+        Assert.Contains("(PassParameter: 17)", pdf)
+        Assert.False(File.Exists(Path.Combine(GetApplicationDataPath(), attachment.FileName)))
+        Assert.False(Directory.Exists(Stubs.Printing.Printer.PrintedFolder))
+    End Sub
+
+    ''' <summary>
+    ''' A print center over an operation with receipt 17 and invoice 42 whose entry holds the shipped
+    ''' template alone, with the given action and copies on the printer "Office".
+    ''' </summary>
+    Private Shared Function NewCenter(ByVal entry As TDocumentsTag, ByVal action As PrintCenter.TDocumentAction, ByVal copies As Integer) As PrintCenter
+        Dim db As Database = NewDatabase()
+        db.ExecuteScalar("INSERT INTO registration (ID, Company, IsDefault) VALUES (?, ?, ?)", 1, "Test Company", -1)
+        Dim source As New DataSet
+        source.Tables.Add("OperationHeader").Columns.AddRange({New DataColumn("ReceiptNo"), New DataColumn("InvoiceNo")})
+        source.Tables("OperationHeader").Rows.Add("17", "42")
+        Dim configuration = NewConfiguration(db)
+        configuration.ApplicationPath = ProgramFolder
+        Dim center As New PrintCenter(source, db, configuration)
+        Dim document As DataRow = center.ConfigurationDataSet.Tables("Document").Select("EntryID = '" & CInt(entry) & "'").Single()
+        document("FilePath") = "templateProforma.xls"
+        document("Type") = CStr(PrintCenter.TExternalElementType.ExcelDocument)
+        document("Action") = CStr(CInt(action))
+        Dim printer As DataRow = document.GetChildRows("Document_Printer").Single()
+        printer("Path") = "Office"
+        printer("Copies") = copies
+        Return center
+    End Function
+
+End Class
