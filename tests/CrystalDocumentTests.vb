@@ -110,7 +110,7 @@ Public Class CrystalDocumentTests
     ''' <summary>
     ''' The copies printed on the printer, in order.
     ''' </summary>
-    Private Shared Function Printed(ByVal printer As String) As String()
+    Friend Shared Function Printed(ByVal printer As String) As String()
         Dim folder As String = Stubs.Printing.Printer.PrintedFolder
         If Not Directory.Exists(folder) Then Return {}
         Return Directory.GetFiles(folder, printer & " - *").OrderBy(Function(f) f).Select(AddressOf File.ReadAllText).ToArray()
