@@ -95,9 +95,6 @@ Public Class UserReportTests
     ''' </summary>
     Private Shared Function NewCenter(ParamArray documents As XElement()) As PrintCenter
         Dim db = NewDatabase()
-        ' The tables the report reads; the database schema (issue 3) holds them with more columns.
-        db.ExecuteScalar("CREATE TABLE IF NOT EXISTS partners (ID INT NOT NULL PRIMARY KEY, Company VARCHAR(255) NOT NULL DEFAULT '')")
-        db.ExecuteScalar("CREATE TABLE IF NOT EXISTS operations (ID INT NOT NULL AUTO_INCREMENT PRIMARY KEY, OperType INT NOT NULL, Date DATETIME NOT NULL, PartnerID INT NOT NULL, Qtty DOUBLE NOT NULL, PriceOut DOUBLE NOT NULL)")
         db.ExecuteScalar("INSERT INTO partners (ID, Company) VALUES (1, 'Alpha Ltd'), (2, 'Beta Ltd')")
         db.ExecuteScalar("INSERT INTO operations (OperType, Date, PartnerID, Qtty, PriceOut) VALUES (?, ?, 1, 3, 2.5), (?, ?, 1, 1, 2.5), (?, ?, 2, 7, 1), (?, ?, 2, 9, 1)",
                          TOperType.Sale, #3/5/2026 10:00#, TOperType.Sale, #3/31/2026 18:00#,
