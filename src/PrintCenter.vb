@@ -1596,6 +1596,7 @@ Public Class PrintCenter
                 ' Cancelling sends nothing and leaves the email state as it was.
                 If emailDialog.DialogResult = Windows.Forms.DialogResult.OK Then
                     EmailProperties.To = emailDialog.ValidatedEmail
+                    EmailProperties.Subject = emailDialog.SubjectFieldText
                     ' The chosen format renames the attachment by replacing everything after the
                     ' last dot: "Sale 0000000042.pdf" becomes "Sale 0000000042.xls". The name must
                     ' contain a dot; all names set in SetEmailProperties end in ".pdf".

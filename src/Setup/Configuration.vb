@@ -27,7 +27,13 @@ Namespace Setup
 
         Public Sub New(ByVal dbApp As Database)
             m_dbApp = dbApp
+            Active = Me
         End Sub
+
+        ''' <summary>
+        ''' The configuration the host created last; the mail sending takes its SMTP settings.
+        ''' </summary>
+        Friend Shared Property Active As Configuration
 
         Public Property Country As CommonModule.TCountry
         Public Property Language As CommonModule.TLanguage
@@ -59,7 +65,7 @@ Namespace Setup
         Public Property DiscountCalculation As TDiscountMethod
         Public Property SmtpHost As String = "127.0.0.1"
         Public Property SmtpPort As Integer = 25
-        Public Property EmailFrom As String = String.Empty
+        Public Property EmailFrom As String = "telbebex@localhost"
 
         Public ReadOnly Property ActiveCountryAbbreviation As String
             Get
