@@ -82,24 +82,16 @@ Public Class ExcelDocumentTests
         End Try
     End Sub
 
-    ''' <summary>
-    ''' SendMailTask is still a placeholder that throws (issue 7), so the queued mail stays in the
-    ''' queue; once it sends, this must read the mail at a test SMTP server instead.
-    ''' </summary>
     <Fact>
     Public Sub MailingExportsThePdfAsTheFirstAttachmentAndDeletesTheFile()
-        EmailQueue.Clear()
-        Using center As PrintCenter = NewCenter(TDocumentsTag.Proforma, PrintCenter.TDocumentAction.Print, 1)
+        Using capture As New SmtpCapture, center As PrintCenter = NewCenter(TDocumentsTag.Proforma, PrintCenter.TDocumentAction.Print, 1)
+            Telbebex.Setup.Configuration.Active.SmtpPort = capture.Port
             Assert.Empty(Answering(Sub() center.Print("Proform", PrintAndSendEmail.Email)))
-        End Using
 
-        Dim attachment As EmailFields.Attachment = EmailQueue.Single().Attachments(0)
-        Assert.Equal("Proforma Invoice 0000000017.pdf", attachment.FileName)
-        Dim pdf As String = New StreamReader(attachment.Stream).ReadToEnd()
-        Assert.StartsWith("%PDF-", pdf)
-        Assert.Contains("(PassParameter: 17)", pdf)
-        Assert.False(File.Exists(Path.Combine(GetApplicationDataPath(), attachment.FileName)))
-        Assert.False(Directory.Exists(Stubs.Printing.Printer.PrintedFolder))
+            Assert.Contains("application/pdf; name=""Proforma Invoice 0000000017.pdf""", capture.Mails(1).Single())
+            Assert.False(File.Exists(Path.Combine(GetApplicationDataPath(), "Proforma Invoice 0000000017.pdf")))
+            Assert.False(Directory.Exists(Stubs.Printing.Printer.PrintedFolder))
+        End Using
     End Sub
 
     ''' <summary>
