@@ -476,7 +476,7 @@ Public Class DocumentDetailsCache
                     fileListView.AddRange(IO.Directory.GetFiles(IO.Path.Combine(Application.StartupPath, "Documents")))
                 End If
                 ' select only crystal reports from Document folder
-                fileListView.RemoveAll(Function(f) f.Contains("\Documents\") And Not f.EndsWith("rpt"))
+                fileListView.RemoveAll(Function(f) f.Contains(IO.Path.DirectorySeparatorChar & "Documents" & IO.Path.DirectorySeparatorChar) And Not f.EndsWith("rpt"))
                 For Each file In fileListView
                     ' Single quotes are doubled for the RowFilter literal. For example, O'Neil.xls
                     ' becomes 'O''Neil.xls'.

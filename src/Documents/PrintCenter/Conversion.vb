@@ -500,7 +500,7 @@ Namespace Documents.PrintCenter
             Dim xmlStream As Stream
             Dim ds As New DataSet()
 
-            xmlStream = [GetType]().Assembly.GetManifestResourceStream("Telbebex.Documents.EntryPoints.xml")
+            xmlStream = [GetType]().Assembly.GetManifestResourceStream("EntryPoints.xml")
             ds.ReadXml(xmlStream)
             dt = ds.Tables("Entry")
             dv = New DataView(dt)

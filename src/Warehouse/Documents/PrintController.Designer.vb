@@ -409,6 +409,7 @@ Partial Class PrintController
         Me.Culture = Telbebex.Resources.MILocalizableForm.SupportedCultures.bg
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.KeyPreview = True
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "PrintController"

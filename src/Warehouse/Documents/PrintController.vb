@@ -19,9 +19,9 @@ Partial Public Class PrintController
     Private printCenter As Global.Telbebex.PrintCenter
     Private m_config As Configuration
     Private m_dbApp As Database
-    Private sourceOperations As New BindingSource
-    Private WithEvents sourceDocuments As New BindingSource
-    Private sourcePrinters As New BindingSource
+    Private sourceOperations As New MIBindingSource
+    Private WithEvents sourceDocuments As New MIBindingSource
+    Private sourcePrinters As New MIBindingSource
     ''' <summary>
     ''' When True, grid and selection handlers do nothing; it is set while bindings are rebuilt.
     ''' </summary>
@@ -57,9 +57,6 @@ Partial Public Class PrintController
             sourceDocuments.DataMember = "Entry_Document"
             sourcePrinters.DataSource = sourceDocuments
             sourcePrinters.DataMember = "Document_Printer"
-            dgOperations.DataSource = sourceOperations
-            dgDocuments.DataSource = sourceDocuments
-            dgPrinters.DataSource = sourcePrinters
 
             ' The combo columns store the ID and show the Name from their lookup tables. The user
             ' column is bound to UserID.
@@ -83,6 +80,9 @@ Partial Public Class PrintController
                     = "Name"
             CType(dgPrinters.Columns("clnPrinterName"), DataGridViewComboBoxColumn).ValueMember _
                      = "ID"
+            dgOperations.DataSource = sourceOperations
+            dgDocuments.DataSource = sourceDocuments
+            dgPrinters.DataSource = sourcePrinters
 
             btnApply.Enabled = False
 
@@ -176,7 +176,7 @@ Partial Public Class PrintController
             CommonModule.Busy(True)
 
             'Определя дали структурата да бъде разширена
-            If dgDocuments.Rows(e.RowIndex).Cells("clnType").Value Is DBNull.Value Then
+            If dgDocuments.Rows(e.RowIndex).Cells("clnType").Value Is DBNull.Value OrElse dgDocuments.Rows(e.RowIndex).IsNewRow Then
                 'Разширяване
                 form.SelectedDocument = currentDocumentDetails
                 If form.ShowDialog = DialogResult.OK Then
