@@ -208,6 +208,28 @@ Public Class PrintSettingsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PreviewShowsTheSelectedDocumentOnTheSampleData()
+        Dim db = NewDatabase()
+        Dim config = NewConfiguration(db)
+        config.ApplicationPath = AppDomain.CurrentDomain.BaseDirectory
+        Using form As New PrintController(db, config)
+            Answering(AddressOf form.Show)
+            Dim operations = Find(Of DataGridView)(form, "dgOperations")
+            operations.CurrentCell = operations.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("clnKey").Value) = "Sale").Cells("clnOperationName")
+            Dim report As String = Nothing
+            Dim seen = Answering(Sub() Find(Of Button)(form, "btnPreview").PerformClick(),
+                                 Function(window)
+                                     report = window.Controls.OfType(Of TextBox).Single().Text
+                                     Return False
+                                 End Function)
+
+            Assert.Equal({"Sale"}, seen)
+            Assert.Contains("GOODS VOUCHER", report)
+            Assert.Contains("Client Ltd", report)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' A Choose document lists its documents; the ticked one prints, and the tick is remembered for
     ''' the entry, so the next run prints it without ticking.
