@@ -96,6 +96,7 @@ Public Class SmtpCapture
     Implements IDisposable
 
     Private Const MessageStart As String = "---------- MESSAGE FOLLOWS ----------"
+    Private Const MessageEnd As String = "------------ END MESSAGE ------------"
     Private ReadOnly m_server As Process
     Private ReadOnly m_output As New Text.StringBuilder
 
@@ -128,14 +129,14 @@ Public Class SmtpCapture
     End Sub
 
     ''' <summary>
-    ''' The printout of each mail delivered so far (its header and MIME lines, one quoted line
+    ''' The printout of each mail delivered in full so far (its header and MIME lines, one quoted line
     ''' each), after waiting up to five seconds for at least the expected number.
     ''' </summary>
     Public Function Mails(Optional ByVal expected As Integer = 0) As List(Of String)
         Dim found As New List(Of String)
         For attempt As Integer = 1 To 50
             SyncLock m_output
-                found = m_output.ToString().Split({MessageStart}, StringSplitOptions.None).Skip(1).ToList()
+                found = m_output.ToString().Split({MessageStart}, StringSplitOptions.None).Skip(1).Where(Function(mail) mail.Contains(MessageEnd)).ToList()
             End SyncLock
             If found.Count >= expected Then Exit For
             Threading.Thread.Sleep(100)

@@ -95,8 +95,8 @@ Public Class ExcelDocumentTests
     End Sub
 
     ''' <summary>
-    ''' A print center over an operation with receipt 17 and invoice 42 whose entry holds the shipped
-    ''' template alone, with the given action and copies on the printer "Office".
+    ''' A print center over an operation with receipt 17 and invoice 42 for a partner with an address,
+    ''' whose entry holds the shipped template alone, with the given action and copies on the printer "Office".
     ''' </summary>
     Private Shared Function NewCenter(ByVal entry As TDocumentsTag, ByVal action As PrintCenter.TDocumentAction, ByVal copies As Integer) As PrintCenter
         Dim db As Database = NewDatabase()
@@ -104,6 +104,8 @@ Public Class ExcelDocumentTests
         Dim source As New DataSet
         source.Tables.Add("OperationHeader").Columns.AddRange({New DataColumn("ReceiptNo"), New DataColumn("InvoiceNo")})
         source.Tables("OperationHeader").Rows.Add("17", "42")
+        source.Tables.Add("Partner").Columns.Add("Email")
+        source.Tables("Partner").Rows.Add("partner@example.com")
         Dim configuration = NewConfiguration(db)
         configuration.ApplicationPath = ProgramFolder
         Dim center As New PrintCenter(source, db, configuration)
