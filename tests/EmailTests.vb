@@ -26,10 +26,6 @@ Public Class EmailTests
         Return center
     End Function
 
-    Private Shared Function PrintedCount() As Integer
-        Return If(Directory.Exists(Stubs.Printing.Printer.PrintedFolder), Directory.GetFiles(Stubs.Printing.Printer.PrintedFolder).Length, 0)
-    End Function
-
     <Fact>
     Public Sub EmailModeMailsTheSalePdfToThePartnerAndPrintsNothing()
         Using capture As New SmtpCapture, center As PrintCenter = NewCenter(capture, PrintCenter.TDocumentAction.Print)
@@ -39,7 +35,7 @@ Public Class EmailTests
             Assert.Contains("b'To: partner@example.com'", mail)
             Assert.Contains("b'Subject: Sale 0000000042 from Firm'", mail)
             Assert.Contains("application/pdf; name=""Sale 0000000042.pdf""", mail)
-            Assert.Equal(0, PrintedCount())
+            Assert.Equal(0, CrystalDocumentTests.Printed(String.Empty).Length)
         End Using
     End Sub
 
@@ -49,7 +45,7 @@ Public Class EmailTests
             center.DocumentCopies = PrintCenter.TDocumentCopies.OriginalAndCopy
             Answering(Sub() center.Print("Sale", PrintAndSendEmail.PrintAndEmail))
 
-            Assert.Equal(2, PrintedCount())
+            Assert.Equal(2, CrystalDocumentTests.Printed(String.Empty).Length)
             Threading.Thread.Sleep(500)
             Assert.Single(capture.Mails(1))
         End Using
