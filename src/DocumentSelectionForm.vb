@@ -475,18 +475,14 @@ Public Class DocumentSelectionForm
         Dim node As TreeNode = Nothing
 
         For Each n As TreeNode In parentCollection
-            If Not n.Tag Is Nothing Then
-                Dim doc As PrintCenter.DocumentDetails = _
-                        CType(n.Tag, PrintCenter.DocumentDetails)
-
-                If doc.Path = filePath Then
-                    node = n
-                ElseIf n.GetNodeCount(False) > 0 Then
-                    node = GetNode(filePath, n.Nodes)
-                End If
-                If node IsNot Nothing Then
-                    Exit For
-                End If
+            If Not n.Tag Is Nothing AndAlso _
+               CType(n.Tag, PrintCenter.DocumentDetails).Path = filePath Then
+                node = n
+            ElseIf n.GetNodeCount(False) > 0 Then
+                node = GetNode(filePath, n.Nodes)
+            End If
+            If node IsNot Nothing Then
+                Exit For
             End If
         Next
 
@@ -608,13 +604,14 @@ Public Class DocumentSelectionForm
 
         LoadExternalApps()
 
-        SetActiveDocument()
-
         m_firstLoadFlag = False
         ' Restores the filter controls saved on Closing in the same file. The four controls must
-        ' match the list passed to Save.
+        ' match the list passed to Save. Their change events rebuild the tree, so the current
+        ' document is selected after them.
         Serialization.Restore("DocumentSelectionForm.dat", Me, cmbDocumentsType, _
             cmbVisualStyle, chbTreeView, tbSearch)
+
+        SetActiveDocument()
 
         Busy(False)
     End Sub

@@ -684,15 +684,13 @@ Public Class PrintCenter
     End Sub
 
     ''' <summary>
-    ''' Both branches leave the loop after the first row, so only the first Document row decides
-    ''' whether the warning shows. Needs the Available column from setup mode.
+    ''' The warning shows once when any Document row is not available. Needs the Available column
+    ''' from setup mode.
     ''' </summary>
     Public Sub CheckForMissingDocuments()
         Dim missingDocuments As Boolean = False
         For Each row As DataRow In m_dsConfig.Tables("Document").Rows
-            If CBool(row("Available")) Then
-                Exit For
-            Else
+            If Not CBool(row("Available")) Then
                 missingDocuments = True
                 Exit For
             End If

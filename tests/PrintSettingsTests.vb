@@ -83,6 +83,16 @@ Public Class PrintSettingsTests
         Return CType(form.Controls.Find(name, True)(0), T)
     End Function
 
+    ''' <summary>
+    ''' Shows the window, its messages answered, and selects the operation of the key.
+    ''' </summary>
+    Private Shared Function ShowOnOperation(ByVal form As PrintController, ByVal key As String) As DataGridView
+        Answering(AddressOf form.Show)
+        Dim operations = Find(Of DataGridView)(form, "dgOperations")
+        operations.CurrentCell = operations.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("clnKey").Value) = key).Cells("clnOperationName")
+        Return operations
+    End Function
+
     Private Shared Sub DoubleClick(ByVal grid As DataGridView, ByVal rowIndex As Integer)
         GetType(DataGridView).GetMethod("OnCellDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance) _
             .Invoke(grid, New Object() {New DataGridViewCellEventArgs(0, rowIndex)})
@@ -141,11 +151,8 @@ Public Class PrintSettingsTests
             Sub() WithRecorder("Test recorder",
                 Sub(program, record)
                     Using form As New PrintController(db, config)
-                        Answering(AddressOf form.Show)
-                        Dim operations = Find(Of DataGridView)(form, "dgOperations")
+                        Dim operations = ShowOnOperation(form, "StockTaking")
                         Dim documents = Find(Of DataGridView)(form, "dgDocuments")
-                        Dim stockTaking = operations.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("clnKey").Value) = "StockTaking")
-                        operations.CurrentCell = stockTaking.Cells("clnOperationName")
                         Assert.True(documents.Rows(0).IsNewRow)
 
                         Dim seen = Answering(Sub() DoubleClick(documents, 0),
@@ -188,6 +195,50 @@ Public Class PrintSettingsTests
     End Sub
 
     <Fact>
+    Public Sub WindowWarnsOnceWhenALaterDocumentIsMissing()
+        Dim db = NewDatabase()
+        Dim config = NewConfiguration(db)
+        config.ApplicationPath = AppDomain.CurrentDomain.BaseDirectory
+        Using form As New PrintController(db, config)
+            Assert.Empty(Answering(AddressOf form.Show))
+        End Using
+        Using center As New Telbebex.PrintCenter(db, config)
+            center.Load()
+            center.AddDocument(New Telbebex.PrintCenter.DocumentDetails With {.Path = "Missing.rpt", .DocumentType = Telbebex.PrintCenter.TExternalElementType.CrystalDocument}, 3)
+            center.Save()
+        End Using
+        Using form As New PrintController(db, config)
+            Assert.Equal({Telbebex.Resources.Dictionary.GetResource("strWarning")}, Answering(AddressOf form.Show))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The picker opens on the current document, also in the tree view remembered from its last
+    ''' opening, where the document lies under its group.
+    ''' </summary>
+    <Fact>
+    Public Sub PickerOpensOnTheCurrentDocumentInRememberedTreeView()
+        Dim db = NewDatabase()
+        WithFiles({"Documents/SaleClassic.rpt"},
+            Sub()
+                Using form As New PrintController(db, NewConfiguration(db))
+                    ShowOnOperation(form, "Sale")
+                    Dim selected As New List(Of String)
+                    For Each opening As Integer In {1, 2}
+                        Answering(Sub() DoubleClick(Find(Of DataGridView)(form, "dgDocuments"), 0),
+                            Function(window)
+                                Dim node = Find(Of TreeView)(window, "tvDocuments").SelectedNode
+                                selected.Add(Find(Of CheckBox)(window, "chbTreeView").Checked & " " & If(node Is Nothing, "", CType(node.Tag, Telbebex.PrintCenter.DocumentDetails).Path))
+                                Find(Of CheckBox)(window, "chbTreeView").Checked = True
+                                Return False
+                            End Function)
+                    Next
+                    Assert.Equal({"False SaleClassic.rpt", "True SaleClassic.rpt"}, selected)
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub DefaultThenCancelAsksAndKeepsTheWindow()
         Dim db = NewDatabase()
         Using form As New PrintController(db, NewConfiguration(db))
@@ -214,9 +265,7 @@ Public Class PrintSettingsTests
         Dim config = NewConfiguration(db)
         config.ApplicationPath = AppDomain.CurrentDomain.BaseDirectory
         Using form As New PrintController(db, config)
-            Answering(AddressOf form.Show)
-            Dim operations = Find(Of DataGridView)(form, "dgOperations")
-            operations.CurrentCell = operations.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("clnKey").Value) = "Sale").Cells("clnOperationName")
+            ShowOnOperation(form, "Sale")
             Dim report As String = Nothing
             Dim seen = Answering(Sub() Find(Of Button)(form, "btnPreview").PerformClick(),
                                  Function(window)
