@@ -194,6 +194,33 @@ Public Class PrintSettingsTests
                 End Sub))
     End Sub
 
+    ''' <summary>
+    ''' The printers grid's empty row stays empty when it is only entered and left; a printer chosen
+    ''' in it is added to the document under the printer's ID, with a new empty row below.
+    ''' </summary>
+    <Fact>
+    Public Sub PrinterChosenInTheEmptyRowIsAddedToTheDocument()
+        Dim db = NewDatabase()
+        Using form As New PrintController(db, NewConfiguration(db))
+            Dim operations = ShowOnOperation(form, "Sale")
+            Dim printers = Find(Of DataGridView)(form, "dgPrinters")
+            For Each row As Integer In {1, 0, 1}
+                printers.CurrentCell = printers.Rows(row).Cells("clnPrinterName")
+            Next
+            Assert.Equal(2, printers.Rows.Count)
+            printers.BeginEdit(True)
+            CType(printers.EditingControl, ComboBox).SelectedIndex = 0
+            printers.EndEdit()
+            Assert.Equal({"Default printer", "Default printer", ""}, printers.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("clnPrinterName").FormattedValue)))
+            operations.CurrentCell = operations.Rows(0).Cells("clnOperationName")
+            Find(Of Button)(form, "btnApply").PerformClick()
+        End Using
+        Dim saved As New DataSet
+        saved.ReadXml(Path.Combine(GetApplicationDataPath(), "PrintCenterConfigBG.xml"))
+        Assert.Equal({"0:1", "0:1"}, DocumentsOf(saved, 2).Single().GetChildRows("Document_Printer").Select(Function(p) CStr(p("Path")) & ":" & CStr(p("Copies"))))
+        Assert.All(saved.Tables("Printer").Rows.Cast(Of DataRow), Sub(p) Assert.Equal("0", CStr(p("Path"))))
+    End Sub
+
     <Fact>
     Public Sub WindowWarnsOnceWhenALaterDocumentIsMissing()
         Dim db = NewDatabase()

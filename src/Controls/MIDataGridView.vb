@@ -1,3 +1,5 @@
+Imports System.ComponentModel
+
 Namespace Controls
 
     Public Class MIDataGridView
@@ -47,8 +49,8 @@ Namespace Controls
         End Sub
 
         Protected Overrides Sub OnCellValueChanged(ByVal e As DataGridViewCellEventArgs)
-            If e.RowIndex > -1 AndAlso LookupEntry(e.ColumnIndex, Me(e.ColumnIndex, e.RowIndex).Value, True) Is Nothing Then
-                Dim entry As DataRow = LookupEntry(e.ColumnIndex, Me(e.ColumnIndex, e.RowIndex).Value, False)
+            If e.RowIndex > -1 AndAlso LookupEntry(e.ColumnIndex, StoredValue(e), True) Is Nothing Then
+                Dim entry As DataRow = LookupEntry(e.ColumnIndex, StoredValue(e), False)
                 If entry IsNot Nothing Then
                     Me(e.ColumnIndex, e.RowIndex).Value = entry(CType(Columns(e.ColumnIndex), DataGridViewComboBoxColumn).ValueMember)
                     Return
@@ -66,6 +68,22 @@ Namespace Controls
         End Sub
 
         ''' <summary>
+        ''' Mono keeps the placeholder row out of the list, so a value stored in it has nowhere to go
+        ''' and the edit stays open. Here the list first gets a new item, which the grid is not told
+        ''' of: the placeholder stands for that item when the value is stored, and Mono then keeps
+        ''' the row and puts a new placeholder below it.
+        ''' </summary>
+        Protected Overrides Sub OnCellValidating(ByVal e As DataGridViewCellValidatingEventArgs)
+            MyBase.OnCellValidating(e)
+            Dim source As BindingSource = TryCast(DataSource, BindingSource)
+            If Not e.Cancel AndAlso e.RowIndex = NewRowIndex AndAlso source IsNot Nothing AndAlso Convert.ToString(e.FormattedValue) <> String.Empty Then
+                source.RaiseListChangedEvents = False
+                CType(CType(source.List, IBindingList).AddNew(), IEditableObject).EndEdit()
+                source.RaiseListChangedEvents = True
+            End If
+        End Sub
+
+        ''' <summary>
         ''' Under .NET a bound grid that loses the focus (to the Save button, say) hands its edited
         ''' row to the list; Mono keeps the row in edit, and a save then misses the edit.
         ''' </summary>
@@ -73,6 +91,15 @@ Namespace Controls
             MyBase.OnValidating(e)
             If Not e.Cancel AndAlso DataSource IsNot Nothing Then BindingContext(DataSource, DataMember).EndCurrentEdit()
         End Sub
+
+        ''' <summary>
+        ''' A cell's value; in the placeholder row, which shows none, the value of the item that the
+        ''' row stands for while a value entered in it is stored (see OnCellValidating).
+        ''' </summary>
+        Private Function StoredValue(ByVal e As DataGridViewCellEventArgs) As Object
+            Dim item As DataRowView = If(e.RowIndex = NewRowIndex, TryCast(Rows(e.RowIndex).DataBoundItem, DataRowView), Nothing)
+            Return If(item Is Nothing, Me(e.ColumnIndex, e.RowIndex).Value, item(Columns(e.ColumnIndex).DataPropertyName))
+        End Function
 
         ''' <summary>
         ''' The row of a combo column's lookup table whose value (or shown text) equals the given one.
