@@ -25,8 +25,6 @@ Public Class DocumentDetailsCache
     Private m_CrystalDocCount As Integer
     Private m_CrystalDocCountMutex As Mutex = New Mutex
 
-    Private m_WriteDocumentDetailsMutex As Mutex = New Mutex
-
     Private Delegate Sub LoadCrystalDocumentDelegate(ByVal file As IO.FileInfo)
     Private LoadCrystalDocumentAsync As LoadCrystalDocumentDelegate = AddressOf LoadCrystalDocument
     Private m_IsLoadDocuments As Boolean = True
@@ -149,20 +147,24 @@ Public Class DocumentDetailsCache
                 Busy(True)
 
                 Try
-                    rowx = m_cacheTable.Rows.Find(fileX.Name)
-                    If rowx Is Nothing OrElse _
-                    FileWasModified(fileX, rowx("LastChange").ToString()) Then
-                        ' Cleared before the background load starts, so the wait at 107 keeps
-                        ' looping until the last callback brings the count back to zero.
-                        m_IsLoadDocuments = False
-                        ' Runs LoadCrystalDocument on a thread-pool thread.
-                        ' DecreaseCrystalDocCount is the completion callback, and it runs whether
-                        ' or not the load succeeded.
-                        LoadCrystalDocumentAsync.BeginInvoke(fileX, AddressOf DecreaseCrystalDocCount, Nothing)
-                    Else
-                        rowx("Available") = True
-                        DecreaseCrystalDocCount(Nothing)
-                    End If
+                    ' The background loads started for earlier files write to the table under the
+                    ' same lock.
+                    SyncLock m_cacheTable
+                        rowx = m_cacheTable.Rows.Find(fileX.Name)
+                        If rowx Is Nothing OrElse _
+                        FileWasModified(fileX, rowx("LastChange").ToString()) Then
+                            ' Cleared before the background load starts, so the wait at 107 keeps
+                            ' looping until the last callback brings the count back to zero.
+                            m_IsLoadDocuments = False
+                            ' Runs LoadCrystalDocument on a thread-pool thread.
+                            ' DecreaseCrystalDocCount is the completion callback, and it runs whether
+                            ' or not the load succeeded.
+                            LoadCrystalDocumentAsync.BeginInvoke(fileX, AddressOf DecreaseCrystalDocCount, Nothing)
+                        Else
+                            rowx("Available") = True
+                            DecreaseCrystalDocCount(Nothing)
+                        End If
+                    End SyncLock
 
                 Catch ex As Exception
                     ShowError(ex, "Telbebex.Documents.DocumentDetailsCache.LoadCrystalDocuments(" & _
@@ -179,10 +181,11 @@ Public Class DocumentDetailsCache
             Dim documentDetails As New PrintCenter.DocumentDetails()
             Using documentX As New CrystalReportsDocument(file.FullName)
                 documentDetails = CrystalDocumentDetailsToDocumentDetails(documentX.GetCrystalDocumentDetails())
-                ' Serialises writes to the table from the thread-pool workers started at 132.
-                m_WriteDocumentDetailsMutex.WaitOne()
-                WriteDocumentDetails(documentDetails, file.LastWriteTime)
-                m_WriteDocumentDetailsMutex.ReleaseMutex()
+                ' Serialises writes to the table from the thread-pool workers started at 132 and
+                ' from the loaders on the main thread. The lock is released if the write throws.
+                SyncLock m_cacheTable
+                    WriteDocumentDetails(documentDetails, file.LastWriteTime)
+                End SyncLock
                 m_saveFlag = True
             End Using
         Catch ex As Exception
@@ -222,16 +225,18 @@ Public Class DocumentDetailsCache
         For Each fileX As IO.FileInfo In DirectoryX.GetFiles("*.xls")
             Busy(True)
             Try
-                rowx = m_cacheTable.Rows.Find(fileX.Name)
-                If rowx Is Nothing OrElse _
-                FileWasModified(fileX, rowx("LastChange").ToString()) Then
-                    documentDetails = ExcelDocumentDetailsToDocumentDetails( _
-                     ExcelDocument.GetExcelDocumentDetails(fileX.FullName, ExcelDocument.DocumentTypeStruct.All))
-                    WriteDocumentDetails(documentDetails, fileX.LastWriteTime)
-                    m_saveFlag = True
-                Else
-                    rowx("Available") = True
-                End If
+                SyncLock m_cacheTable
+                    rowx = m_cacheTable.Rows.Find(fileX.Name)
+                    If rowx Is Nothing OrElse _
+                    FileWasModified(fileX, rowx("LastChange").ToString()) Then
+                        documentDetails = ExcelDocumentDetailsToDocumentDetails( _
+                         ExcelDocument.GetExcelDocumentDetails(fileX.FullName, ExcelDocument.DocumentTypeStruct.All))
+                        WriteDocumentDetails(documentDetails, fileX.LastWriteTime)
+                        m_saveFlag = True
+                    Else
+                        rowx("Available") = True
+                    End If
+                End SyncLock
 
             Catch ex As Exception
                 ShowError(ex, "Telbebex.Documents.DocumentDetailsCache.LoadExcelDocuments(" & _
@@ -263,15 +268,15 @@ Public Class DocumentDetailsCache
                         FileWasModified(fileX, rowx("LastChange").ToString()) Then
                             ' load the information from the document
                             If IO.File.Exists(fileX.FullName.Substring(0, fileX.FullName.Length - 3) & "rpt") Then
-                                Dim userDoc As New UserReportsDocument(fileX.FullName, Nothing, Nothing)
-                                documentDetails = UserDocumentDetailsToDocumentDetails(userDoc.GetUserDocumentsDetails())
-                                documentDetails.DocumentType = PrintCenter.TExternalElementType.UserReportsDocument
-                                userDoc.Dispose()
+                                Using userDoc As New UserReportsDocument(fileX.FullName, Nothing, Nothing)
+                                    documentDetails = UserDocumentDetailsToDocumentDetails(userDoc.GetUserDocumentsDetails())
+                                    documentDetails.DocumentType = PrintCenter.TExternalElementType.UserReportsDocument
+                                End Using
                             Else
-                                Dim userReport As New UserReport(fileX.FullName)
-                                documentDetails = UserReportDetailsToDocumentDetails(userReport.GetUserReportDetails())
-                                documentDetails.DocumentType = PrintCenter.TExternalElementType.UsersReport
-                                userReport.Dispose()
+                                Using userReport As New UserReport(fileX.FullName)
+                                    documentDetails = UserReportDetailsToDocumentDetails(userReport.GetUserReportDetails())
+                                    documentDetails.DocumentType = PrintCenter.TExternalElementType.UsersReport
+                                End Using
                             End If
                             WriteDocumentDetails(documentDetails, fileX.LastWriteTime)
                             m_saveFlag = True
@@ -299,9 +304,9 @@ Public Class DocumentDetailsCache
             If Not rowx Is Nothing Then
                 result.ID = 0
                 result.Path = key
-                result.Name = CStr(rowx("Name"))
+                result.Name = rowx("Name").ToString()
 
-                If String.IsNullOrEmpty(CStr(rowx("Group"))) Then
+                If String.IsNullOrEmpty(rowx("Group").ToString()) Then
                     result.Group = String.Empty
                 Else : result.Group = CStr(rowx("Group"))
                 End If
@@ -321,9 +326,11 @@ Public Class DocumentDetailsCache
                         result.DocumentType = PrintCenter.TExternalElementType.ExternalApplication
                     Case 3
                         result.DocumentType = PrintCenter.TExternalElementType.UserReportsDocument
+                    Case 4
+                        result.DocumentType = PrintCenter.TExternalElementType.UsersReport
                 End Select
                 If m_cacheTable.Columns.Contains("Country") Then
-                    result.Country = CStr(rowx("Country"))
+                    result.Country = rowx("Country").ToString()
                 Else
                     result.Country = String.Empty
                 End If
@@ -376,7 +383,7 @@ Public Class DocumentDetailsCache
             rowx("UserLevel") = CStr(details.UserLevel)
             ' Written without fractions of a second, which is why FileWasModified drops the
             ' milliseconds before comparing.
-            rowx("LastChange") = lastChange.ToString(TimeStampDateTimeFormat)
+            rowx("LastChange") = lastChange.ToString(TimeStampDateTimeFormat, CultureInfo.InvariantCulture)
             rowx("Author") = details.Author
             If newRow Then
                 SyncLock m_cacheTable
@@ -433,7 +440,7 @@ Public Class DocumentDetailsCache
                 filepath = IO.Path.Combine(dir, CStr(row("Path")))
                 If IO.File.Exists(filepath) Then
                     Dim fi As New IO.FileInfo(filepath)
-                    row("LastChange") = fi.LastWriteTime.ToString(TimeStampDateTimeFormat)
+                    row("LastChange") = fi.LastWriteTime.ToString(TimeStampDateTimeFormat, CultureInfo.InvariantCulture)
                 End If
             Next
         End If
@@ -591,22 +598,23 @@ Public Class DocumentDetailsCache
                 ' With a handler attached, validation problems raise events instead of exceptions.
                 ' Any event, including a warning, marks the schema as not matching.
                 AddHandler settings.ValidationEventHandler, AddressOf ValidationCallBack
-                Dim xmlReader As Xml.XmlReader = Xml.XmlReader.Create(DocumentDetailsCacheFilePath, settings)
-                Dim elemntName As String = String.Empty
-                ' The last Version text node wins. A file without one keeps -1 and fails the
-                ' version check at 550.
-                While xmlReader.Read()
-                    Select Case xmlReader.NodeType
-                        Case Xml.XmlNodeType.Element
-                            elemntName = xmlReader.Name
-                        Case Xml.XmlNodeType.Text
-                            If elemntName = "Version" Then
-                                fileVersion = CType(xmlReader.Value, Double)
-                            End If
-                    End Select
-                End While
-                xmlReader.Close()
-                xmlReader = Nothing
+                ' Using closes the file also when a malformed file makes Read throw, so the cache
+                ' can be saved over it.
+                Using xmlReader As Xml.XmlReader = Xml.XmlReader.Create(DocumentDetailsCacheFilePath, settings)
+                    Dim elemntName As String = String.Empty
+                    ' The last Version text node wins. A file without one keeps -1 and fails the
+                    ' version check at 550.
+                    While xmlReader.Read()
+                        Select Case xmlReader.NodeType
+                            Case Xml.XmlNodeType.Element
+                                elemntName = xmlReader.Name
+                            Case Xml.XmlNodeType.Text
+                                If elemntName = "Version" Then
+                                    fileVersion = CType(xmlReader.Value, Double)
+                                End If
+                        End Select
+                    End While
+                End Using
 
                 ' Only older versions are rejected, and a newer file is accepted.
                 If fileVersion < DocumentDetailsCacheVersion Then

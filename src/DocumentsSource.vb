@@ -191,13 +191,13 @@ Public Class DocumentsSource
             ' Date, partner and operator come from three scalar queries on the same operation;
             ' each takes the first matching row.
             dates(0) = dbConnection.ExecuteScalar("SELECT [Date] FROM operations WHERE OperType = ? AND Acct = ?", _
-                New Object() {CInt(operType), docNumber})
+                New Object() {GetStoredOperType(operType), docNumber})
 
             objectID(0) = dbConnection.ExecuteScalar("SELECT PartnerID FROM operations WHERE OperType = ? AND Acct = ?", _
-                New Object() {CInt(operType), docNumber})
+                New Object() {GetStoredOperType(operType), docNumber})
 
             operatorID = dbConnection.ExecuteScalar("SELECT OperatorID FROM operations WHERE OperType = ? AND Acct = ?", _
-                New Object() {CInt(operType), docNumber})
+                New Object() {GetStoredOperType(operType), docNumber})
 
             Return GetDocumentData(operType, New Integer() {docNumber}, dates, objectID, _
                                    False, False, String.Empty, operatorID)
@@ -612,13 +612,13 @@ Public Class DocumentsSource
                 " p.BankCode, p.BankName, p.BankAcct, p.BankVatName, p.BankVatAcct, p.Discount," & _
                 " p.CardNumber, p.Note1, p.Note2, p.PriceGroup"
         End If
-        dbConnection.FillDataset(SQL, objDataset, New String() {"Partner"}, CInt(operType), docNumbers(0))
+        dbConnection.FillDataset(SQL, objDataset, New String() {"Partner"}, GetStoredOperType(operType), docNumbers(0))
 
         If (objDataset.Tables("Partner").Rows.Count > 0) Then
             ' A partner whose Note2 starts with "OSS=" switches the header, VAT groups and details
             ' to the OSS variants. In those variants the VAT rate is derived from each line's
             ' prices.
-            hasFiscalParametrs = Regex.Match(IIf(objDataset.Tables("Partner").Rows(0)("Note2") Is Nothing, String.Empty, objDataset.Tables("Partner").Rows(0)("Note2")), "^OSS\=(.*)").Success
+            hasFiscalParametrs = Regex.Match(IIf(IsDBNull(objDataset.Tables("Partner").Rows(0)("Note2")), String.Empty, objDataset.Tables("Partner").Rows(0)("Note2")), "^OSS\=(.*)").Success
         End If
 
         Dim sumTotal, sumVATTotal As Double
@@ -1305,8 +1305,8 @@ Public Class DocumentsSource
     End Sub
 
     ''' <summary>
-    ''' Returns the object name as a quoted SQL literal. The query always uses TransferBetweenMOL,
-    ''' whatever document is being printed.
+    ''' Returns the object name as a quoted SQL literal. The query always reads the rows of a MOL
+    ''' transfer, stored as TransferBetweenStores, whatever document is being printed.
     ''' </summary>
     Private Function GetObjectFromStatement(ByVal docNumber As Integer) As String
 
@@ -1314,7 +1314,7 @@ Public Class DocumentsSource
                             " o.OperType = ? AND o.Acct = ? GROUP BY obj.Name2"
         Dim value As String
 
-        value = dbConnection.ExecuteScalar(SQL, New Object() {CInt(TOperType.TransferBetweenMOL), docNumber})
+        value = dbConnection.ExecuteScalar(SQL, New Object() {CInt(TOperType.TransferBetweenStores), docNumber})
 
         Return "'" & dbConnection.ParseInputParameter(value, False) & "'"
 
@@ -1436,15 +1436,15 @@ Public Class DocumentsSource
                 SQL =
                      String.Format(
                          "SELECT SUM(o.Qtty * {0}) FROM operations o LEFT JOIN goods g ON g.ID = o.GoodID {1}WHERE o.OperType = " &
-                         CInt(operType) & " AND o.Acct IN (" & GetParamsStatement(objNumbers) & ")",
+                         CInt(TOperType.TransferBetweenStores) & " AND o.Acct IN (" & GetParamsStatement(objNumbers) & ")",
                          operFieldName, goodTable)
             ElseIf hasDiscount Then
-                SQL = String.Format("SELECT SUM(Qtty * {0}) FROM operations WHERE OperType = " & CInt(operType) _
+                SQL = String.Format("SELECT SUM(Qtty * {0}) FROM operations WHERE OperType = " & GetStoredOperType(operType) _
                                 & " AND Acct IN (" & GetParamsStatement(objNumbers) & ")", operFieldName)
             Else
                 ' Without discount, each line is scaled back to the pre-discount price. For
                 ' example, Qtty 1 at 9.00 with Discount 10 gives 9 / 90 * 100 = 10.00.
-                SQL = String.Format("SELECT SUM(((Qtty * {0}) / (100 - Discount)) * 100) FROM operations WHERE OperType = " & CInt(operType) _
+                SQL = String.Format("SELECT SUM(((Qtty * {0}) / (100 - Discount)) * 100) FROM operations WHERE OperType = " & GetStoredOperType(operType) _
                     & " AND Acct IN (" & GetParamsStatement(objNumbers) & ")", operFieldName)
             End If
 
@@ -1553,6 +1553,17 @@ Public Class DocumentsSource
 
         Return SQL
 
+    End Function
+
+    ''' <summary>
+    ''' The OperType under which the rows of a document are stored: a MOL transfer's are stored as
+    ''' TransferBetweenStores, every other document's under its own type.
+    ''' </summary>
+    Private Function GetStoredOperType(ByVal operType As CommonModule.TOperType) As Integer
+        If operType = TOperType.TransferBetweenMOL Then
+            Return TOperType.TransferBetweenStores
+        End If
+        Return operType
     End Function
 
     ''' <summary>
@@ -2150,6 +2161,7 @@ Public Class DocumentsSource
                         ' For example, 57 modules give 6 pixels and a 342 x 342 image; 41 modules
                         ' give 9 pixels and a 369 x 369 image.
                         pixelSize = qrImage.Width / size
+                        gr.Dispose() : qrImage.Dispose()
                         qrImage = New Bitmap(size * pixelSize, size * pixelSize)
 
                         qrWidthOffset = qrImage.Width - pixelSize * size
@@ -2192,6 +2204,7 @@ Public Class DocumentsSource
 
                     gr.Dispose()
                     qrImage.Dispose()
+                    colorBlack.Dispose() : colorRed.Dispose() : colorGreen.Dispose() : colorYellow.Dispose() : colorBlue.Dispose() : colorWhite.Dispose()
 
                     qr = Nothing
 
@@ -2291,6 +2304,7 @@ Public Class DocumentsSource
                         Dim size As Integer, pixelSize As Integer, qrWidthOffset As Single
                         size = qr.Size
                         pixelSize = imgQR.Width / size
+                        gr.Dispose() : imgQR.Dispose()
                         imgQR = New Bitmap(size * pixelSize, size * pixelSize)
 
                         qrWidthOffset = imgQR.Width - pixelSize * size
@@ -2331,6 +2345,7 @@ Public Class DocumentsSource
 
                     gr.Dispose()
                     imgQR.Dispose()
+                    colorBlack.Dispose() : colorRed.Dispose() : colorGreen.Dispose() : colorYellow.Dispose() : colorBlue.Dispose() : colorWhite.Dispose()
 
                     qr = Nothing
 

@@ -65,6 +65,37 @@ Public Class DocumentsSourceTests
         Assert.Equal(1, data.Tables("Configuration").Rows.Count)
     End Sub
 
+    ''' <summary>
+    ''' A database that allows NULL in partners.Note2 may hold it; the partner is not an OSS one.
+    ''' </summary>
+    <Fact>
+    Public Sub GetReceiptDataTakesAPartnerWhoseNote2IsNull()
+        Dim db = SampleDatabase("ALTER TABLE partners MODIFY Note2 VARCHAR(255) NULL", "UPDATE partners SET Note2 = NULL WHERE ID = 1")
+        Try
+            Dim data As DataSet = NewSource(db).GetReceiptData(TOperType.Sale, 1)
+            Assert.Equal("Client Ltd", data.Tables("Partner").Rows(0)("Company"))
+            Assert.Equal({"20%", "9%"}, data.Tables("VatGroups").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Name"))).OrderBy(Function(n) n))
+        Finally
+            db.ExecuteScalar("UPDATE partners SET Note2 = '' WHERE Note2 IS NULL")
+            db.ExecuteScalar("ALTER TABLE partners MODIFY Note2 VARCHAR(255) NOT NULL DEFAULT ''")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A MOL transfer's rows are stored as a transfer between stores (OperType 6).
+    ''' </summary>
+    <Fact>
+    Public Sub GetReceiptDataReadsAMOLTransferFromTheStoreTransferRows()
+        Dim db = SampleDatabase("INSERT INTO operations (OperType, Acct, GoodID, PartnerID, ObjectID, OperatorID, Qtty, PriceIn, PriceOut, VatOut, CurrencyID, LotID, Date) VALUES " &
+                                "(6, 5, 1, 1, 1, 1, 2, 6, 10, 2, 1, 1, '2024-03-17')")
+
+        Dim data As DataSet = NewSource(db).GetReceiptData(TOperType.TransferBetweenMOL, 5)
+        Dim header As DataRow = data.Tables("OperationHeader").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"Main store", "5 / 17.03.2024"}, {header("Place"), header("ReceiptsInfo")})
+        Assert.Equal(12.0, CDbl(header("Total")), 2)
+        Assert.Equal("Client Ltd", data.Tables("Partner").Rows(0)("Company"))
+    End Sub
+
     <Fact>
     Public Sub GetReceiptDataBuildsTheUSAStyleSetForGreece()
         Dim db = SampleDatabase("INSERT INTO payments (Acct, OperType, PartnerID, Qtty, Mode, Sign, Type, Date) VALUES (1, 2, 1, 40.35, 1, 1, 1, '2024-03-15')")

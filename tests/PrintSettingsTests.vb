@@ -441,10 +441,14 @@ Public Class PrintSettingsTests
         Directory.CreateDirectory(Path.Combine(folder, "Templates"))
         File.WriteAllText(Path.Combine(folder, "Documents", "Custom.rpt"), "test")
         File.WriteAllText(Path.Combine(folder, "Templates", "Custom.xls"), "test")
+        File.WriteAllText(Path.Combine(folder, "Documents", "Other.rpt"), "test")
         Dim config = NewConfiguration(Nothing)
         config.ApplicationPath = folder
-        config.PrintController = "<1><CustomRpt>Missing.rpt</CustomRpt></1><2><Sum>1</Sum><Value>Custom.xls</Value><CustomRpt>Custom.rpt</CustomRpt><HP LaserJet>2</HP LaserJet></2>"
+        config.PrintController = "<1><CustomRpt>Missing.rpt</CustomRpt></1><2><Sum>1</Sum><Value>Custom.xls</Value><CustomRpt>Custom.rpt</CustomRpt><HP LaserJet>2</HP LaserJet></2>" &
+            "<3><CustomRpt>Custom.rpt</CustomRpt><CustomRpt>Other.rpt</CustomRpt></3>"
 
+        ' A conversion that never converted has no dataset to dispose.
+        Call New Conversion(Nothing, config).Dispose()
         Dim conversion As New Conversion(Nothing, config)
         conversion.Convert()
         Dim converted = conversion.ConfigDataset
@@ -460,6 +464,8 @@ Public Class PrintSettingsTests
             Assert.All(documents.Skip(1), Sub(d) Assert.True(d.GetChildRows("Document_Printer").All(Function(p) CStr(p("Path")) = "0")))
         Next
         Assert.Equal("0", CStr(DocumentsOf(converted, 12).Single()("Action")))
+        ' Two nodes of one name each give their own value.
+        Assert.Equal({"Custom.rpt", "Other.rpt"}, DocumentsOf(converted, 3).Select(Function(r) CStr(r("FilePath"))))
     End Sub
 
     <Fact>

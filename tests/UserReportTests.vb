@@ -38,11 +38,46 @@ Public Class UserReportTests
                     Next
                 Next
                 Assert.Equal("Telbebex", table.Rows.Find("TestStockList.mur")("Author"))
+                Assert.Equal(TExternalElementType.UsersReport, cache.DocumentDetails("TestStockList.mur").DocumentType)
             End Using
         Finally
             For Each name As String In files
                 File.Delete(Path.Combine(folder, "Test" & name))
             Next
+            If created Then Directory.Delete(folder)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A plain user report without name, group and country, read again once changed, in a culture
+    ''' whose calendar is not the Gregorian one.
+    ''' </summary>
+    <Fact>
+    Public Sub CacheLooksUpAReportWithoutDetailsAndReadsItAgainOnceChanged()
+        NewDatabase()
+        Dim folder As String = Path.Combine(Application.StartupPath, "UsersReports")
+        Dim created As Boolean = Not Directory.Exists(folder)
+        Dim file As String = Path.Combine(Directory.CreateDirectory(folder).FullName, "TestPlain.mur")
+        Dim write = Sub(name As String) IO.File.WriteAllText(file, "<UserReport>" & name & "<DatabaseType>-1</DatabaseType><UserLevel>0</UserLevel><NoFilters>false</NoFilters></UserReport>")
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
+        Try
+            Dim looked As New List(Of String)
+            Dim lookUp = Sub()
+                             Using cache As New DocumentDetailsCache
+                                 Dim details = cache.DocumentDetails("TestPlain.mur")
+                                 looked.Add(details.Name & "|" & details.Group & "|" & details.Country)
+                             End Using
+                         End Sub
+            write("")
+            Assert.Empty(Answering(lookUp))
+            write("<Name>Second</Name>")
+            IO.File.SetLastWriteTime(file, Date.Now.AddMinutes(1))
+            Assert.Empty(Answering(lookUp))
+            Assert.Equal({"||", "Second||"}, looked)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+            IO.File.Delete(file)
             If created Then Directory.Delete(folder)
         End Try
     End Sub

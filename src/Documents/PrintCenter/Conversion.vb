@@ -58,8 +58,8 @@ Namespace Documents.PrintCenter
             If Not Me.disposedValue Then
                 If disposing Then
                     ' The dataset is disposed even when it came from the constructor. Do not use
-                    ' ConfigDataset after Dispose.
-                    m_dsConfig.Dispose()
+                    ' ConfigDataset after Dispose. There is none when Convert did not build one.
+                    If m_dsConfig IsNot Nothing Then m_dsConfig.Dispose()
                 End If
             End If
             Me.disposedValue = True
@@ -247,8 +247,9 @@ Namespace Documents.PrintCenter
                     Dim NodeName As String
 
                     ' Walks the sibling nodes inside the entry's node. It reads the name up to the
-                    ' first ">", handles the node, then jumps past its closing tag. It stops at
-                    ' blank text or text that does not start with "<".
+                    ' first ">", handles the node, then jumps past its own closing tag, so a name
+                    ' that comes twice gives each node its value. It stops at blank text or text
+                    ' that does not start with "<".
                     Do While tmp.Substring(posStart).Trim <> String.Empty And tmp.Substring(posStart).StartsWith("<")
                         NodeName = tmp.Substring(posStart + 1, tmp.Substring(posStart).IndexOf(">") - 1)
 
@@ -257,12 +258,12 @@ Namespace Documents.PrintCenter
                                 curPrinter = String.Empty
 
                             Case "Value"
-                                rptPath = GetNodeValue(tmp, NodeName).Trim
+                                rptPath = GetNodeValue(tmp.Substring(posStart), NodeName).Trim
                                 If rptPath = String.Empty Then Exit Select
                                 AddDocument(kvp.Key, rptPath, TExternalElementType.ExcelDocument)
 
                             Case "CustomRpt"
-                                rptPath = GetNodeValue(tmp, NodeName).Trim
+                                rptPath = GetNodeValue(tmp.Substring(posStart), NodeName).Trim
                                 If rptPath = String.Empty Then Exit Select
                                 AddDocument(kvp.Key, rptPath, TExternalElementType.CrystalDocument)
                             ' Any node name not listed above is taken as a printer name holding a
@@ -271,13 +272,13 @@ Namespace Documents.PrintCenter
                             ' printer.
                             Case Else
                                 curPrinter = NodeName
-                                def_copies = CInt(GetNodeValue(tmp, NodeName).Trim)
+                                def_copies = CInt(GetNodeValue(tmp.Substring(posStart), NodeName).Trim)
                                 ' AddPrinter attaches only to document rows that already exist for
                                 ' this entry. A printer node that comes before a Value or
                                 ' CustomRpt node does not reach those documents.
                                 If def_copies > 0 Then addPrinter(kvp.Key, curPrinter, def_copies)
                         End Select
-                        posStart = tmp.IndexOf("</" & NodeName & ">") + ("</" & NodeName & ">").Length
+                        posStart = tmp.IndexOf("</" & NodeName & ">", posStart) + ("</" & NodeName & ">").Length
                     Loop
 
                 Catch ex As Exception
@@ -508,6 +509,8 @@ Namespace Documents.PrintCenter
             If dv.Count > 0 Then
                 entryID = CInt(dv(0).Row("ID"))
             End If
+            xmlStream.Close()
+            ds.Dispose()
 
             Return entryID
         End Function
