@@ -49,7 +49,8 @@ Public Class DocumentSelectionForm
 
         ' Add any initialization after the InitializeComponent() call.
 
-        m_firstLoadFlag = False
+        ' The filter controls' change events do not rebuild the tree until Load has filled it.
+        m_firstLoadFlag = True
 
         m_filter = String.Empty
 
@@ -79,9 +80,10 @@ Public Class DocumentSelectionForm
             details = New PrintCenter.DocumentDetails
             For Each row As DataRowView In documentsView
                 details.Path = CStr(row("Path"))
-                details.Name = CStr(row("Name"))
-                details.Group = CStr(row("Group"))
-                details.Description = CStr(row("Description"))
+                ' A document without a name, group or description holds DBNull there.
+                details.Name = row("Name").ToString()
+                details.Group = row("Group").ToString()
+                details.Description = row("Description").ToString()
                 ' A DBNull NoFilters counts as False.
                 details.NoFilters = Not IsDBNull(row("NoFilters")) AndAlso CBool(row("NoFilters"))
                 Select Case CInt(row("DocumentType"))
@@ -680,6 +682,7 @@ Public Class DocumentSelectionForm
                 Case PrintCenter.TExternalElementType.ExcelDocument
                     e.Node.SelectedImageIndex = 2
                 Case PrintCenter.TExternalElementType.ExternalApplication
+                    e.Node.SelectedImageIndex = 4
                 Case PrintCenter.TExternalElementType.UserReportsDocument
                     e.Node.SelectedImageIndex = 5
             End Select

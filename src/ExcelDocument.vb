@@ -187,7 +187,7 @@ Public Class ExcelDocument : Implements IDisposable
 
         Try
             If Not printTable Is Nothing Then
-                If Not ContainsSheet("PrinterSettings") Then
+                If Not ContainsSheet("PrintSettings") Then
                     Dim newSheetForSettings As Microsoft.Office.Interop.Excel.Worksheet
                     newSheetForSettings = m_xlsApp.Sheets.Add
                     newSheetForSettings.Name = "PrintSettings"
@@ -302,7 +302,7 @@ Public Class ExcelDocument : Implements IDisposable
         ' The three characters after the prefix are compared with "loc". With "template" that is
         ' Substring(11, 3); with "" it is Substring(3, 3). Names that are too short get only
         ' FilePath.
-        If fileName.Length > templatePrefix.Length + 3 Then
+        If fileName.Length >= templatePrefix.Length + 6 Then
             ' Every name starts with "", so for All only the "loc" test decides. Or evaluates both
             ' sides.
             If Not Path.GetFileName(fileName).StartsWith(templatePrefix) Or fileName.Substring(templatePrefix.Length + 3, 3) = "loc" Then

@@ -375,8 +375,8 @@ Public Class PrintCenter
     ''' <summary>
     ''' Handles every Document row of the entry for user 0 (all users) or the active user. A Choose
     ''' row (Action = 2) opens a dialog that may replace the list. Nothing prints unless a row is
-    ''' Print or Preview. msgError keeps only the result of the latest PrintDocument call; one
-    ''' warning follows if it is set.
+    ''' Print or Preview. msgError is set when any PrintDocument call fails; one warning follows if
+    ''' it is set.
     ''' </summary>
     Public Sub Print(ByVal entryID As Integer)
         Dim msgError As Boolean = False
@@ -395,6 +395,7 @@ Public Class PrintCenter
                     Dim chooseForm As New ChooseDocumentForm With {.DocumentsTable = allowedDocuments, .EntryID = entryID}
                     chooseForm.ShowDialog()
                     allowedDocuments = chooseForm.DocumentsTable
+                    chooseForm.Dispose()
                 End If
                 viewChooseDocumentsFilter.Dispose()
 
@@ -428,30 +429,30 @@ Public Class PrintCenter
                                 Select Case m_documentCopies
                                     Case TDocumentCopies.Original
                                         ' 1. print original
-                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable)
+                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable) Or msgError
                                         SetSourceDataSetIsOriginalValue(False)
                                     Case TDocumentCopies.Copy
                                         ' 1. print copy
                                         SetSourceDataSetIsOriginalValue(False)
-                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable)
+                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable) Or msgError
                                     Case TDocumentCopies.OriginalAndCopy
                                         ' 1. print original
                                         ' 2. print copy
-                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable)
+                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable) Or msgError
                                         SetSourceDataSetIsOriginalValue(False)
-                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable)
+                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable) Or msgError
                                     Case TDocumentCopies.OriginalAndTwoCopies
                                         ' 1. print original
                                         ' 2. print copy
                                         ' 3. print copy
-                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable)
+                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable) Or msgError
                                         SetSourceDataSetIsOriginalValue(False)
-                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable)
-                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable)
+                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable) Or msgError
+                                        msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable) Or msgError
                                 End Select
                                 isDocumentPrinting = True
                             Else
-                                msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable)
+                                msgError = PrintDocument(filePath, elementType, documentAction, viewInstalledAllowedPrinters.ToTable) Or msgError
                             End If
                         End If
                     Next
@@ -1069,11 +1070,13 @@ Public Class PrintCenter
         Dim resourceStream As Stream = Me.GetType().Assembly.GetManifestResourceStream("EntryPoints.xml")
         Dim entriesDataset As New DataSet
         entriesDataset.ReadXml(resourceStream)
+        resourceStream.Close()
         Dim viewFindEntryID As New DataView(entriesDataset.Tables("Entry"))
         viewFindEntryID.RowFilter = "Key = '" & key & "'"
         If viewFindEntryID.Count > 0 Then
             entryID = CInt(viewFindEntryID(0).Row("ID"))
         End If
+        entriesDataset.Dispose()
         Return entryID
     End Function
 
@@ -1517,6 +1520,9 @@ Public Class PrintCenter
         Catch ex As Exception
             If m_printAndSendEmail = PrintAndSendEmail.PrintAndEmail OrElse m_printAndSendEmail = PrintAndSendEmail.Email Then
                 Delegates.SetMDITempStatusWithColor(Dictionary.GetResource("strEmailSendingError"), Color.Red)
+            Else
+                ' A failed print goes on to PrintDocument, which reports it.
+                Throw
             End If
         Finally
             If crDocument IsNot Nothing Then crDocument.Dispose()

@@ -49,11 +49,17 @@ Public Class CrystalDocumentTests
     End Sub
 
     <Fact>
-    Public Sub MissingReportEndsInThePrintingErrorWarning()
+    Public Sub MissingOrFailedReportEndsInThePrintingErrorWarning()
         Using center = NewCenter(TCountry.Bulgaria, Document(2, "Missing.rpt", TDocumentAction.Print, "Front*1"))
             Assert.Equal(Dictionary.GetResource("strAttention"), Answering(Sub() center.Print(2)).Last())
         End Using
         Assert.Empty(Printed("Front"))
+
+        ' The printer fails: a file stands where its folder would be made.
+        Using center = NewCenter(TCountry.Bulgaria, Document(2, "SaleClassic.rpt", TDocumentAction.Print, "Front*1"))
+            File.WriteAllText(Stubs.Printing.Printer.PrintedFolder, "")
+            Assert.Equal(Dictionary.GetResource("strAttention"), Answering(Sub() center.Print(2)).Last())
+        End Using
     End Sub
 
     <Fact>

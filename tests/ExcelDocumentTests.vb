@@ -31,7 +31,8 @@ Public Class ExcelDocumentTests
         Dim owners As String = Path.Combine(folder, "templateownerProforma.xls")
         Dim local As String = Path.Combine(folder, "newlocal.xls")
         Dim workbook2007 As String = Path.Combine(folder, "templateProforma.xlsx")
-        For Each copy As String In {owners, local, workbook2007}
+        Dim shortName As String = Path.Combine(folder, "a.xls")
+        For Each copy As String In {owners, local, workbook2007, shortName}
             File.Copy(Template, copy)
         Next
         Dim read = Function(file As String, type As ExcelDocument.DocumentTypeStruct)
@@ -46,6 +47,8 @@ Public Class ExcelDocumentTests
         ' "loc" after the prefix: the caption is the first sheet's name.
         Assert.Equal("Proforma|newlocal.xls", read(local, ExcelDocument.DocumentTypeStruct.All))
         Assert.Equal("|", read(workbook2007, ExcelDocument.DocumentTypeStruct.All))
+        ' A name too short for the "loc" test gets only its file name.
+        Assert.Equal("|a.xls", read(shortName, ExcelDocument.DocumentTypeStruct.All))
     End Sub
 
     <Theory>
@@ -80,6 +83,16 @@ Public Class ExcelDocumentTests
         Finally
             host.Quit()
         End Try
+
+        ' A second preview of the same workbook keeps its one settings sheet.
+        Dim printers As New DataTable
+        printers.Columns.Add("Path") : printers.Columns.Add("Copies")
+        printers.Rows.Add("Office", "2")
+        Using workbook As New ExcelDocument(Template)
+            workbook.PrintPreviewExcelDocument("17", printers)
+            workbook.PrintPreviewExcelDocument("17", printers)
+            Assert.Single(Excel.Application.Running.Last().Workbooks(1).Sheets, Function(sheet) sheet.Name = "PrintSettings")
+        End Using
     End Sub
 
     <Fact>

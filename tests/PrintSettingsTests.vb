@@ -228,6 +228,7 @@ Public Class PrintSettingsTests
         config.ApplicationPath = AppDomain.CurrentDomain.BaseDirectory
         Using form As New PrintController(db, config)
             Assert.Empty(Answering(AddressOf form.Show))
+            Assert.Equal(Cursors.Default, Cursor.Current)
         End Using
         Using center As New Telbebex.PrintCenter(db, config)
             center.Load()
@@ -250,6 +251,11 @@ Public Class PrintSettingsTests
             Sub()
                 Using form As New PrintController(db, NewConfiguration(db))
                     ShowOnOperation(form, "Sale")
+                    ' F4 opens the picker on the current cell; with none it opens nothing.
+                    Dim documents = Find(Of DataGridView)(form, "dgDocuments")
+                    documents.CurrentCell = Nothing
+                    Assert.Empty(Answering(Sub() GetType(DataGridView).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance) _
+                                                     .Invoke(documents, New Object() {New KeyEventArgs(Keys.F4)})))
                     Dim selected As New List(Of String)
                     For Each opening As Integer In {1, 2}
                         Answering(Sub() DoubleClick(Find(Of DataGridView)(form, "dgDocuments"), 0),
@@ -358,12 +364,15 @@ Public Class PrintSettingsTests
     Public Sub PickerFiltersByTypeStyleSearchDatabaseAndCountry()
         Dim db = NewDatabase()
         Dim config = NewConfiguration(db)
-        Dim files = {"Documents/TestAlpha.rpt", "Documents/TestBeta.rpt", "Documents/TestOtherBase.rpt", "Documents/TestRussian.rpt", "Templates/TestGamma.xls", "UsersReports/TestDelta.xml"}
+        Dim files = {"Documents/TestAlpha.rpt", "Documents/TestBeta.rpt", "Documents/TestOtherBase.rpt", "Documents/TestRussian.rpt", "Templates/TestGamma.xls", "UsersReports/TestDelta.xml", "Documents/TestEpsilon.rpt"}
         WithFiles(files,
             Sub()
+                ' Epsilon has neither group nor description.
+                Dim epsilon = CacheRow(files(6), "Test Epsilon", 0)
+                epsilon(2) = DBNull.Value : epsilon(3) = DBNull.Value
                 WriteCache("3", CacheRow(files(0), "Test Alpha", 0), CacheRow(files(1), "Test Beta", 0, "BG;RU", 2, 3),
                            CacheRow(files(2), "Test Other Base", 0, database:=0), CacheRow(files(3), "Test Russian", 0, "RU"),
-                           CacheRow(files(4), "Test Gamma", 1), CacheRow(files(5), "Test Delta", 3))
+                           CacheRow(files(4), "Test Gamma", 1), CacheRow(files(5), "Test Delta", 3), epsilon)
                 Dim shown As New Dictionary(Of String, String)
                 Using picker As New Telbebex.DocumentSelectionForm(config) With {.SelectedDocument = New Telbebex.PrintCenter.DocumentDetails With {.ID = -1}}
                     Answering(Sub() picker.ShowDialog(),
@@ -383,8 +392,8 @@ Public Class PrintSettingsTests
                         End Function)
                 End Using
                 Dim beta As String = "Test Beta (" & Telbebex.Resources.Dictionary.GetResource("strDocStyle02") & ")"
-                Assert.Equal("Test Alpha," & beta & ",Test Delta,Test Gamma", shown("type 0"))
-                Assert.Equal("Test Alpha," & beta, shown("type 1"))
+                Assert.Equal("Test Alpha," & beta & ",Test Delta,Test Epsilon,Test Gamma", shown("type 0"))
+                Assert.Equal("Test Alpha," & beta & ",Test Epsilon", shown("type 1"))
                 Assert.Equal("Test Gamma", shown("type 2"))
                 Assert.Equal("Test Delta", shown("type 3"))
                 Assert.Equal(beta, shown("style"))

@@ -97,6 +97,8 @@ Partial Public Class PrintController
         Catch ex As Exception
             ' On failure the error is shown, and the form stays open with whatever was bound.
             ErrorReport.ShowError(ex, "Telbebex Warehouse.Documents.PrintCenterForm.frmMain_Load()", "")
+        Finally
+            CommonModule.Busy(False)
         End Try
     End Sub
 
@@ -110,10 +112,8 @@ Partial Public Class PrintController
             Case Keys.Enter
                 btnSave_Click(sender, e)
             Case Keys.Escape
-                ' The handler is called directly with a new CancelEventArgs, and its Cancel flag
-                ' is not read here. This path prompts and stores the layout but does not close the
-                ' form.
-                PrintCenterForm_Closing(sender, New CancelEventArgs)
+                ' Closing prompts and stores the layout; the form closes unless it is cancelled.
+                Me.Close()
         End Select
     End Sub
 
@@ -150,8 +150,8 @@ Partial Public Class PrintController
     Private Sub dgDocuments_KeyDown(ByVal sender As Object, _
                                     ByVal e As KeyEventArgs) Handles dgDocuments.KeyDown
         If Not suppressEvents Then
-            ' F4 reuses the double-click path on the current cell, so a current cell must exist.
-            If e.KeyData = Keys.F4 Then
+            ' F4 reuses the double-click path on the current cell; without one it does nothing.
+            If e.KeyData = Keys.F4 AndAlso dgDocuments.CurrentCell IsNot Nothing Then
                 dgDocuments_CellDoubleClick(sender, _
                     New DataGridViewCellEventArgs(dgDocuments.CurrentCell.ColumnIndex, _
                                                   dgDocuments.CurrentCell.RowIndex))
@@ -366,7 +366,8 @@ Partial Public Class PrintController
         ' Preview needs a selected document row; the file path and element type come from hidden
         ' columns.
         If dgDocuments.SelectedRows.Count > 0 AndAlso _
-           dgDocuments.SelectedRows(0).Cells("clnType").Value IsNot Nothing Then
+           dgDocuments.SelectedRows(0).Cells("clnType").Value IsNot Nothing AndAlso _
+           dgDocuments.SelectedRows(0).Cells("clnType").Value IsNot DBNull.Value Then
             printCenter.Preview(CStr(dgDocuments.SelectedRows(0).Cells("clnFilePath").Value), _
                                 CType(dgDocuments.SelectedRows(0).Cells("clnTypeInv").Value, Global.Telbebex.PrintCenter.TExternalElementType))
         End If
@@ -521,7 +522,9 @@ Partial Public Class PrintController
     ''' Изчиства съдържанието на празните документи от диспечера.
     ''' </summary>
     Private Sub ClearEmptyRow()
-        For Each row As DataGridViewRow In dgDocuments.Rows
+        ' Walks backwards, so removing a row does not skip the one after it.
+        For i As Integer = dgDocuments.Rows.Count - 1 To 0 Step -1
+            Dim row As DataGridViewRow = dgDocuments.Rows(i)
             ' Rows without a FilePath are dropped. The new-row placeholder is skipped because it
             ' cannot be removed.
             If Not row.IsNewRow AndAlso _
