@@ -2,6 +2,7 @@ Imports System.Drawing.Printing
 Imports System.IO
 Imports System.Reflection
 Imports Telbebex.Common.CommonModule
+Imports TDocumentAction = Telbebex.PrintCenter.TDocumentAction
 Imports TExternalElementType = Telbebex.PrintCenter.TExternalElementType
 
 Namespace Documents.PrintCenter
@@ -20,7 +21,7 @@ Namespace Documents.PrintCenter
         End Structure
 
 #Region "Public Properties"
-        Public ReadOnly Property ConvеrsionLog As String
+        Public ReadOnly Property ConversionLog As String
             Get
                 Return m_log
             End Get
@@ -197,18 +198,18 @@ Namespace Documents.PrintCenter
                 m_dsConfig.Tables("Printer").Clear()
             End If
 
-            Dim action As Integer = 0
+            Dim action As Integer = TDocumentAction.Print
             If m_config.PrintPreview Then
-                action = 1
+                action = TDocumentAction.Preview
             End If
 
             Dim docStyle As TDocStyles = m_config.DocStyle
 
             Dim row As DataRow
             For Each row In m_dsConfig.Tables("Document").Rows()
-                ' Only documents whose default action is 1 follow the print preview setting. Other
-                ' action values are kept.
-                If CInt(row("Action")) = 1 Then
+                ' Only documents whose default action is Preview follow the print preview setting.
+                ' Other action values are kept.
+                If CInt(row("Action")) = TDocumentAction.Preview Then
                     row("Action") = action
                 End If
                 row("FilePath") = GetStyledDocumentName(CStr(row("FilePath")), docStyle)
@@ -216,7 +217,7 @@ Namespace Documents.PrintCenter
 
             ''конверсия от настройките използващи ntable към нов таблици
             Dim def_copies As Integer = 1
-            Dim allPtinters As String = m_config.PrintController
+            Dim allPrinters As String = m_config.PrintController
             Dim curPrinter As String = String.Empty
             Dim rptPath As String = String.Empty
             Dim posStart As Integer = 0
@@ -229,17 +230,17 @@ Namespace Documents.PrintCenter
                     ' single "0" path with 1 copy, the same default that new rows get elsewhere in
                     ' this class.
                     If kvp.Value = 0 Then
-                        addPrinter(kvp.Key, "0", 1)
+                        AddPrinter(kvp.Key, "0", 1)
                         Continue For
                     End If
 
 
                     ' The older settings keep one node per operation type, named by its number.
                     ' Entries that share a type (5 and 6, 2 and 14) read the same node.
-                    Dim tmp As String = GetNodeValue(allPtinters, CStr(kvp.Value))
+                    Dim entrySettings As String = GetNodeValue(allPrinters, CStr(kvp.Value))
 
-                    If tmp = String.Empty Then
-                        addPrinter(kvp.Key, "0", 1)
+                    If entrySettings = String.Empty Then
+                        AddPrinter(kvp.Key, "0", 1)
                         Continue For
                     End If
 
@@ -250,20 +251,20 @@ Namespace Documents.PrintCenter
                     ' first ">", handles the node, then jumps past its own closing tag, so a name
                     ' that comes twice gives each node its value. It stops at blank text or text
                     ' that does not start with "<".
-                    Do While tmp.Substring(posStart).Trim <> String.Empty And tmp.Substring(posStart).StartsWith("<")
-                        NodeName = tmp.Substring(posStart + 1, tmp.Substring(posStart).IndexOf(">") - 1)
+                    Do While entrySettings.Substring(posStart).Trim <> String.Empty And entrySettings.Substring(posStart).StartsWith("<")
+                        NodeName = entrySettings.Substring(posStart + 1, entrySettings.Substring(posStart).IndexOf(">") - 1)
 
                         Select Case NodeName
                             Case "Sum"
                                 curPrinter = String.Empty
 
                             Case "Value"
-                                rptPath = GetNodeValue(tmp.Substring(posStart), NodeName).Trim
+                                rptPath = GetNodeValue(entrySettings.Substring(posStart), NodeName).Trim
                                 If rptPath = String.Empty Then Exit Select
                                 AddDocument(kvp.Key, rptPath, TExternalElementType.ExcelDocument)
 
                             Case "CustomRpt"
-                                rptPath = GetNodeValue(tmp.Substring(posStart), NodeName).Trim
+                                rptPath = GetNodeValue(entrySettings.Substring(posStart), NodeName).Trim
                                 If rptPath = String.Empty Then Exit Select
                                 AddDocument(kvp.Key, rptPath, TExternalElementType.CrystalDocument)
                             ' Any node name not listed above is taken as a printer name holding a
@@ -272,13 +273,13 @@ Namespace Documents.PrintCenter
                             ' printer.
                             Case Else
                                 curPrinter = NodeName
-                                def_copies = CInt(GetNodeValue(tmp.Substring(posStart), NodeName).Trim)
+                                def_copies = CInt(GetNodeValue(entrySettings.Substring(posStart), NodeName).Trim)
                                 ' AddPrinter attaches only to document rows that already exist for
                                 ' this entry. A printer node that comes before a Value or
                                 ' CustomRpt node does not reach those documents.
-                                If def_copies > 0 Then addPrinter(kvp.Key, curPrinter, def_copies)
+                                If def_copies > 0 Then AddPrinter(kvp.Key, curPrinter, def_copies)
                         End Select
-                        posStart = tmp.IndexOf("</" & NodeName & ">", posStart) + ("</" & NodeName & ">").Length
+                        posStart = entrySettings.IndexOf("</" & NodeName & ">", posStart) + ("</" & NodeName & ">").Length
                     Loop
 
                 Catch ex As Exception
@@ -409,30 +410,29 @@ Namespace Documents.PrintCenter
 
         Private Sub AddDocument(ByVal entryKey As String, _
                                 ByVal documentName As String, _
-                                ByVal documentType As Global.Telbebex.PrintCenter.TExternalElementType)
+                                ByVal documentType As TExternalElementType)
 
             ' The result is -1 when the key is not in EntryPoints.xml. This overload does not
             ' check that the template file exists.
             Dim entryID As Integer = GetEntryID(entryKey)
-            Dim templatePath As String = FullPath(documentName, documentType)
 
-            Dim dRow0 As DataRow
-            dRow0 = m_dsConfig.Tables("Document").NewRow
-            dRow0("FilePath") = documentName
-            dRow0("Type") = CStr(documentType)
-            dRow0("EntryID") = entryID
-            dRow0("UserID") = 0
-            dRow0("Action") = 1
-            m_dsConfig.Tables("Document").Rows.Add(dRow0)
+            Dim dRow As DataRow
+            dRow = m_dsConfig.Tables("Document").NewRow
+            dRow("FilePath") = documentName
+            dRow("Type") = CStr(documentType)
+            dRow("EntryID") = entryID
+            dRow("UserID") = 0
+            dRow("Action") = CInt(TDocumentAction.Preview)
+            m_dsConfig.Tables("Document").Rows.Add(dRow)
 
-            dRow0 = m_dsConfig.Tables("Printer").NewRow
+            dRow = m_dsConfig.Tables("Printer").NewRow
             ' Document_Id is read back from the row just added, so the column must be filled by
             ' the table itself when the row is added.
-            dRow0("Document_Id") = m_dsConfig.Tables("Document").Rows( _
+            dRow("Document_Id") = m_dsConfig.Tables("Document").Rows( _
                                          m_dsConfig.Tables("Document").Rows.Count - 1)("Document_Id")
-            dRow0("Path") = "0"
-            dRow0("Copies") = 1
-            m_dsConfig.Tables("Printer").Rows.Add(dRow0)
+            dRow("Path") = "0"
+            dRow("Copies") = 1
+            m_dsConfig.Tables("Printer").Rows.Add(dRow)
         End Sub
 
         ''' <summary>
@@ -441,19 +441,19 @@ Namespace Documents.PrintCenter
         Private Sub ChangeDocument(ByVal entryKey As String, _
                                 ByVal documentNameOld As String, _
                                 ByVal documentNameNew As String, _
-                                 ByVal documentTypeNew As Global.Telbebex.PrintCenter.TExternalElementType)
+                                 ByVal documentTypeNew As TExternalElementType)
 
 
             Dim entryID As Integer = GetEntryID(entryKey)
 
             ' Only exact, case-sensitive matches on entry and old file name are replaced, so
             ' user-chosen templates are left alone.
-            For Each dRow0 As DataRow In m_dsConfig.Tables("Document").Rows
-                If CInt(dRow0("EntryID")) = entryID AndAlso _
-                    CStr(dRow0("FilePath")) = documentNameOld Then
+            For Each dRow As DataRow In m_dsConfig.Tables("Document").Rows
+                If CInt(dRow("EntryID")) = entryID AndAlso _
+                    CStr(dRow("FilePath")) = documentNameOld Then
 
-                    dRow0("FilePath") = documentNameNew
-                    dRow0("Type") = CInt(documentTypeNew)
+                    dRow("FilePath") = documentNameNew
+                    dRow("Type") = CInt(documentTypeNew)
                 End If
             Next
         End Sub
@@ -464,19 +464,19 @@ Namespace Documents.PrintCenter
         Private Sub ChangeDocument(ByVal entryKey As String, _
                                    ByVal documentsOld As String(), _
                                    ByVal documentNameNew As String, _
-                                   ByVal documentTypeNew As Global.Telbebex.PrintCenter.TExternalElementType)
+                                   ByVal documentTypeNew As TExternalElementType)
 
 
             Dim entryID As Integer = GetEntryID(entryKey)
             Dim i As Integer
             ' Rows already carrying the new name match no old name, so running a step twice
             ' changes nothing.
-            For Each dRow0 As DataRow In m_dsConfig.Tables("Document").Rows
+            For Each dRow As DataRow In m_dsConfig.Tables("Document").Rows
                 For i = 0 To documentsOld.Length - 1
-                    If CInt(dRow0("EntryID")) = entryID AndAlso
-                    CStr(dRow0("FilePath")) = documentsOld(i) Then
-                        dRow0("FilePath") = documentNameNew
-                        dRow0("Type") = CInt(documentTypeNew)
+                    If CInt(dRow("EntryID")) = entryID AndAlso
+                    CStr(dRow("FilePath")) = documentsOld(i) Then
+                        dRow("FilePath") = documentNameNew
+                        dRow("Type") = CInt(documentTypeNew)
                     End If
                 Next
             Next
@@ -526,28 +526,20 @@ Namespace Documents.PrintCenter
                 Select Case documentStyle
                     Case TDocStyles.DesertYellow
                         sName = "DesertYellow"
-                        Exit Select
                     Case TDocStyles.ForestGreen
                         sName = "ForestGreen"
-                        Exit Select
                     Case TDocStyles.VolcanoRed
                         sName = "VolcanoRed"
-                        Exit Select
                     Case TDocStyles.TurquoiseBlue
                         sName = "TurquoiseBlue"
-                        Exit Select
                     Case TDocStyles.NeutralGray
                         sName = "NeutralGray"
-                        Exit Select
                     Case TDocStyles.Logo
                         sName = "Logo"
-                        Exit Select
                     Case TDocStyles.Matrix
                         sName = "Matrix"
-                        Exit Select
                     Case TDocStyles.Special
                         sName = "Special"
-                        Exit Select
                 End Select
 
                 ' The last four characters are assumed to be the ".rpt" extension. For example,
@@ -631,26 +623,26 @@ Namespace Documents.PrintCenter
             Return result
         End Function
 
-        Private Sub AddDocument(ByVal entryID As Integer, ByVal documentPath As String, ByVal type As Global.Telbebex.PrintCenter.TExternalElementType)
+        Private Sub AddDocument(ByVal entryID As Integer, ByVal documentPath As String, ByVal type As TExternalElementType)
             ' A missing template is not added. It is recorded in the conversion log instead.
             If File.Exists(FullPath(documentPath, type)) Then
-                Dim xRowDoc0 As DataRow = Nothing
-                Dim xRowPrinter0 As DataRow = Nothing
-                Dim xAction0 As Integer = 1
+                Dim xRowDoc As DataRow = Nothing
+                Dim xRowPrinter As DataRow = Nothing
+                Dim xAction As Integer = TDocumentAction.Preview
 
-                xRowDoc0 = m_dsConfig.Tables("Document").NewRow
-                xRowDoc0("EntryID") = CStr(entryID)
-                xRowDoc0("FilePath") = documentPath
-                xRowDoc0("Type") = CInt(type)
-                xRowDoc0("Action") = CStr(xAction0)
-                xRowDoc0("UserID") = CStr(0)
-                m_dsConfig.Tables("Document").Rows.Add(xRowDoc0)
+                xRowDoc = m_dsConfig.Tables("Document").NewRow
+                xRowDoc("EntryID") = CStr(entryID)
+                xRowDoc("FilePath") = documentPath
+                xRowDoc("Type") = CInt(type)
+                xRowDoc("Action") = CStr(xAction)
+                xRowDoc("UserID") = CStr(0)
+                m_dsConfig.Tables("Document").Rows.Add(xRowDoc)
 
-                xRowPrinter0 = m_dsConfig.Tables("Printer").NewRow
-                xRowPrinter0("Path") = "0"
-                xRowPrinter0("Copies") = 1
-                xRowPrinter0("Document_Id") = xRowDoc0("Document_Id")
-                m_dsConfig.Tables("Printer").Rows.Add(xRowPrinter0)
+                xRowPrinter = m_dsConfig.Tables("Printer").NewRow
+                xRowPrinter("Path") = "0"
+                xRowPrinter("Copies") = 1
+                xRowPrinter("Document_Id") = xRowDoc("Document_Id")
+                m_dsConfig.Tables("Printer").Rows.Add(xRowPrinter)
             Else
                 m_log &= "Can't find document : " & documentPath & vbCrLf
             End If
@@ -661,25 +653,25 @@ Namespace Documents.PrintCenter
         ''' view returns gets the given printer and copies. The others get "0" with 1 copy.
         ''' </summary>
         Private Sub AddPrinter(ByVal entryID As Integer, ByVal printerName As String, ByVal copies As Integer)
-            Dim xDoc0 As New DataView(m_dsConfig.Tables("Document"))
-            Dim xRowPrinter0 As DataRow = Nothing
-            xDoc0.RowFilter = "EntryID = " & CStr(entryID)
-            If xDoc0.Count > 0 Then
-                For i As Integer = 0 To xDoc0.Count - 1
-                    xRowPrinter0 = m_dsConfig.Tables("Printer").NewRow
-                    xRowPrinter0("Document_Id") = xDoc0(i)("Document_Id")
+            Dim xDoc As New DataView(m_dsConfig.Tables("Document"))
+            Dim xRowPrinter As DataRow = Nothing
+            xDoc.RowFilter = "EntryID = " & CStr(entryID)
+            If xDoc.Count > 0 Then
+                For i As Integer = 0 To xDoc.Count - 1
+                    xRowPrinter = m_dsConfig.Tables("Printer").NewRow
+                    xRowPrinter("Document_Id") = xDoc(i)("Document_Id")
                     If i = 0 Then
-                        xRowPrinter0("Path") = printerName
-                        xRowPrinter0("Copies") = copies
+                        xRowPrinter("Path") = printerName
+                        xRowPrinter("Copies") = copies
                     Else
-                        xRowPrinter0("Path") = "0"
-                        xRowPrinter0("Copies") = 1
+                        xRowPrinter("Path") = "0"
+                        xRowPrinter("Copies") = 1
                     End If
 
-                    m_dsConfig.Tables("Printer").Rows.Add(xRowPrinter0)
+                    m_dsConfig.Tables("Printer").Rows.Add(xRowPrinter)
                 Next
             End If
-            xDoc0.Dispose()
+            xDoc.Dispose()
 
         End Sub
 
@@ -751,20 +743,17 @@ Namespace Documents.PrintCenter
         ''' The folder under the application path depends on the template type. For any other type
         ''' the bare file name is returned.
         ''' </summary>
-        Private Function FullPath(ByVal fileName As String, ByVal type As Global.Telbebex.PrintCenter.TExternalElementType) As String
+        Private Function FullPath(ByVal fileName As String, ByVal type As TExternalElementType) As String
             Dim result As String = String.Empty
             Dim sPath As String = m_config.ApplicationPath
 
             Select Case type
                 Case TExternalElementType.CrystalDocument
                     result = Path.Combine(sPath, "Documents")
-                    Exit Select
                 Case TExternalElementType.ExcelDocument
                     result = Path.Combine(sPath, "Templates")
-                    Exit Select
                 Case TExternalElementType.UserReportsDocument
                     result = Path.Combine(sPath, "UsersReports")
-                    Exit Select
             End Select
             result = Path.Combine(result, fileName)
 
