@@ -48,7 +48,7 @@ Public Class DocumentDetailsCache
             m_cacheTable = Nothing
             ' Or is not short-circuited, so all three checks run and each reads the cache file. A
             ' missing file makes the first check true, and the other two then return False.
-            If Not IO.File.Exists(DocumentDetailsCacheFilePath) Or Not ValideTemplateXMLSchema() Or CacheIsOutOfDate() Then
+            If Not IO.File.Exists(DocumentDetailsCacheFilePath) Or Not ValidateTemplateXMLSchema() Or CacheIsOutOfDate() Then
                 CreateCacheFile()
                 m_saveFlag = True
             Else
@@ -116,7 +116,7 @@ Public Class DocumentDetailsCache
     Private Sub LoadDocuments()
         ' The extra count holds the total above zero while the loaders are still queueing work, so
         ' an early worker cannot bring it to zero, set m_IsLoadDocuments and save a half-built
-        ' table. The call at 106 releases this hold.
+        ' table. The DecreaseCrystalDocCount call after the loaders releases this hold.
         m_CrystalDocCount += 1
         LoadCrystalDocuments()
         LoadExcelDocuments()
@@ -140,8 +140,8 @@ Public Class DocumentDetailsCache
             Dim DirectoryX As New IO.DirectoryInfo(path)
             Dim FilesX() As IO.FileInfo = DirectoryX.GetFiles("*.rpt")
             Dim rowx As DataRow
-            ' Each .rpt file must be decremented exactly once, either directly at 135 or by the
-            ' callback of its background load at 132.
+            ' Each .rpt file must be decremented exactly once, either directly for an unchanged file
+            ' or by the callback of its background load.
             m_CrystalDocCount += FilesX.Length
             For Each fileX As IO.FileInfo In FilesX
                 Busy(True)
@@ -153,8 +153,9 @@ Public Class DocumentDetailsCache
                         rowx = m_cacheTable.Rows.Find(fileX.Name)
                         If rowx Is Nothing OrElse _
                         FileWasModified(fileX, rowx("LastChange").ToString()) Then
-                            ' Cleared before the background load starts, so the wait at 107 keeps
-                            ' looping until the last callback brings the count back to zero.
+                            ' Cleared before the background load starts, so the wait in
+                            ' LoadDocuments keeps looping until the last callback brings the count
+                            ' back to zero.
                             m_IsLoadDocuments = False
                             ' Runs LoadCrystalDocument on a thread-pool thread.
                             ' DecreaseCrystalDocCount is the completion callback, and it runs whether
@@ -181,8 +182,9 @@ Public Class DocumentDetailsCache
             Dim documentDetails As New PrintCenter.DocumentDetails()
             Using documentX As New CrystalReportsDocument(file.FullName)
                 documentDetails = CrystalDocumentDetailsToDocumentDetails(documentX.GetCrystalDocumentDetails())
-                ' Serialises writes to the table from the thread-pool workers started at 132 and
-                ' from the loaders on the main thread. The lock is released if the write throws.
+                ' Serialises writes to the table from the thread-pool workers started by
+                ' LoadCrystalDocuments and from the loaders on the main thread. The lock is released
+                ' if the write throws.
                 SyncLock m_cacheTable
                     WriteDocumentDetails(documentDetails, file.LastWriteTime)
                 End SyncLock
@@ -318,15 +320,15 @@ Public Class DocumentDetailsCache
 
                 ' Any other stored value leaves DocumentType at the structure's default.
                 Select Case CInt(rowx("DocumentType"))
-                    Case 0
+                    Case PrintCenter.TExternalElementType.CrystalDocument
                         result.DocumentType = PrintCenter.TExternalElementType.CrystalDocument
-                    Case 1
+                    Case PrintCenter.TExternalElementType.ExcelDocument
                         result.DocumentType = PrintCenter.TExternalElementType.ExcelDocument
-                    Case 2
+                    Case PrintCenter.TExternalElementType.ExternalApplication
                         result.DocumentType = PrintCenter.TExternalElementType.ExternalApplication
-                    Case 3
+                    Case PrintCenter.TExternalElementType.UserReportsDocument
                         result.DocumentType = PrintCenter.TExternalElementType.UserReportsDocument
-                    Case 4
+                    Case PrintCenter.TExternalElementType.UsersReport
                         result.DocumentType = PrintCenter.TExternalElementType.UsersReport
                 End Select
                 If m_cacheTable.Columns.Contains("Country") Then
@@ -430,11 +432,11 @@ Public Class DocumentDetailsCache
             For Each row As DataRow In m_cacheTable.Rows
                 'set the first time date for the templates
                 Select Case CStr(row("DocumentType"))
-                    Case "0" '"CrystalDocument"
+                    Case CStr(PrintCenter.TExternalElementType.CrystalDocument)
                         dir = IO.Path.Combine(Application.StartupPath, "Documents")
-                    Case "1" '"ExcelDocument"
+                    Case CStr(PrintCenter.TExternalElementType.ExcelDocument)
                         dir = IO.Path.Combine(Application.StartupPath, "Templates")
-                    Case "3", "4" '"UserReports", "UsersReportsDocument"
+                    Case CStr(PrintCenter.TExternalElementType.UserReportsDocument), CStr(PrintCenter.TExternalElementType.UsersReport)
                         dir = IO.Path.Combine(Application.StartupPath, "UsersReports")
                 End Select
                 filepath = IO.Path.Combine(dir, CStr(row("Path")))
@@ -531,12 +533,9 @@ Public Class DocumentDetailsCache
     Private Sub SaveCacheFile(ByRef tableX As DataTable)
         Try
             ' Create Serialization folder
-            Dim _serDirectory As String = IO.Path.Combine(SerializationFolder, SerializationIndex.ToString)
-            If Not IO.Directory.Exists(_serDirectory) Then
-                IO.Directory.CreateDirectory(_serDirectory)
-            End If
-            If Not IO.Directory.Exists(_serDirectory) Then
-                IO.Directory.CreateDirectory(_serDirectory)
+            Dim serializationDirectory As String = IO.Path.Combine(SerializationFolder, SerializationIndex.ToString)
+            If Not IO.Directory.Exists(serializationDirectory) Then
+                IO.Directory.CreateDirectory(serializationDirectory)
             End If
 
             ' Remove unavailable files
@@ -553,7 +552,7 @@ Public Class DocumentDetailsCache
             dtProperties.Columns.Add(New DataColumn("Version"))
             dtProperties.Columns.Add(New DataColumn("LastUpdate"))
             Dim drProperties As DataRow = dtProperties.NewRow
-            ' The Version written here is read back by ValideTemplateXMLSchema. A lower value
+            ' The Version written here is read back by ValidateTemplateXMLSchema. A lower value
             ' makes the next start rebuild the cache.
             drProperties("Version") = CStr(DocumentDetailsCacheVersion)
             drProperties("LastUpdate") = Now().ToString(TimeStampDateTimeFormat)
@@ -573,17 +572,17 @@ Public Class DocumentDetailsCache
 #End Region
 
 #Region "ValidateTemplateXMLSchema"
-    Private Function ValideTemplateXMLSchema() As Boolean
+    Private Function ValidateTemplateXMLSchema() As Boolean
         Dim fileVersion As Double = -1.0
         m_cacheSchemaMatch = False
         If IO.File.Exists(DocumentDetailsCacheFilePath) Then
             m_cacheSchemaMatch = True
             Try
-                Dim dsImform As New DataSet()
-                dsImform.ReadXml(Me.GetType().Assembly.GetManifestResourceStream("DefaultDocumentDetailsCache.xml"))
+                Dim dsDefault As New DataSet()
+                dsDefault.ReadXml(Me.GetType().Assembly.GetManifestResourceStream("DefaultDocumentDetailsCache.xml"))
                 Dim ms As New IO.MemoryStream
-                Dim msBuff() As Byte = Encoding.Unicode.GetBytes(dsImform.GetXmlSchema())
-                dsImform.Dispose()
+                Dim msBuff() As Byte = Encoding.Unicode.GetBytes(dsDefault.GetXmlSchema())
+                dsDefault.Dispose()
                 ms.Write(msBuff, 0, msBuff.Length)
                 ms.Flush()
                 ms.Position = 0
@@ -601,15 +600,15 @@ Public Class DocumentDetailsCache
                 ' Using closes the file also when a malformed file makes Read throw, so the cache
                 ' can be saved over it.
                 Using xmlReader As Xml.XmlReader = Xml.XmlReader.Create(DocumentDetailsCacheFilePath, settings)
-                    Dim elemntName As String = String.Empty
+                    Dim elementName As String = String.Empty
                     ' The last Version text node wins. A file without one keeps -1 and fails the
-                    ' version check at 550.
+                    ' version check below.
                     While xmlReader.Read()
                         Select Case xmlReader.NodeType
                             Case Xml.XmlNodeType.Element
-                                elemntName = xmlReader.Name
+                                elementName = xmlReader.Name
                             Case Xml.XmlNodeType.Text
-                                If elemntName = "Version" Then
+                                If elementName = "Version" Then
                                     fileVersion = CType(xmlReader.Value, Double)
                                 End If
                         End Select
@@ -705,7 +704,7 @@ Public Class DocumentDetailsCache
                  .Description = value.Description, _
                  .DocumentType = PrintCenter.TExternalElementType.UsersReport, _
                 .Country = value.Country, _
-                .VisualStyle = CType(0, TDocStyles), _
+                .VisualStyle = TDocStyles.Classic, _
                 .DatabaseType = value.DatabaseType, _
                 .UserLevel = value.UserLevel, _
                 .ID = 0, _

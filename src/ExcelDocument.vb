@@ -30,7 +30,7 @@ Public Class ExcelDocument : Implements IDisposable
     Private m_xlsApp As Microsoft.Office.Interop.Excel.Application
     Private m_xlsWbk As Microsoft.Office.Interop.Excel.Workbook
 
-    Public Sub New(ByVal filePath As String, Optional ByVal printAndSendEmail As CommonModule.PrintAndSendEmail = CommonModule.PrintAndSendEmail.None)
+    Public Sub New(ByVal filePath As String, Optional ByVal printAndSendEmail As CommonModule.PrintAndSendEmail = CommonModule.PrintAndSendEmail.No)
         Try
             disposedValue = False
             If File.Exists(filePath) Then
@@ -48,9 +48,9 @@ Public Class ExcelDocument : Implements IDisposable
                     m_xlsApp = New Microsoft.Office.Interop.Excel.Application
                 End Try
 
-                ' SendEmail hides Excel and SendEmailSilently leaves its visibility as it was.
+                ' Email hides Excel and SendEmailSilently leaves its visibility as it was.
                 ' Every other mode shows it.
-                If printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmail Then
+                If printAndSendEmail = CommonModule.PrintAndSendEmail.Email Then
                     m_xlsApp.Visible = False
                 ElseIf printAndSendEmail <> CommonModule.PrintAndSendEmail.SendEmailSilently Then
                     m_xlsApp.Visible = True
@@ -98,10 +98,10 @@ Public Class ExcelDocument : Implements IDisposable
 
 
     ''' <summary>
-    ''' Printing runs for None and SendEmailToPartner, and the PDF export and e-mail for SendEmail
-    ''' and SendEmailToPartner. A failure in the workbook's PassParameter macro is ignored.
+    ''' Printing runs for No and PrintAndEmail, and the PDF export and e-mail for Email and
+    ''' PrintAndEmail. A failure in the workbook's PassParameter macro is ignored.
     ''' </summary>
-    Public Sub PrintDocument(ByVal param As String, ByVal printerName As String, ByVal copies As Integer, Optional ByVal exportPDFFilePath As String = "", Optional ByRef printAndSendEmail As CommonModule.PrintAndSendEmail = CommonModule.PrintAndSendEmail.None)
+    Public Sub PrintDocument(ByVal param As String, ByVal printerName As String, ByVal copies As Integer, Optional ByVal exportPDFFilePath As String = "", Optional ByRef printAndSendEmail As CommonModule.PrintAndSendEmail = CommonModule.PrintAndSendEmail.No)
 
         If param <> String.Empty Then
             Try
@@ -115,22 +115,22 @@ Public Class ExcelDocument : Implements IDisposable
 
         End If
 
-        If printAndSendEmail = CommonModule.PrintAndSendEmail.None OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmailToPartner Then
+        If printAndSendEmail = CommonModule.PrintAndSendEmail.No OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.PrintAndEmail Then
             ' Workbooks(1) is the first workbook open in this Excel instance. The printer is
             ' chosen by name.
             m_xlsApp.Workbooks(1).PrintOut(, , copies, , printerName)
         End If
 
         Try
-            If printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmail OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmailToPartner Then
+            If printAndSendEmail = CommonModule.PrintAndSendEmail.Email OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.PrintAndEmail Then
                 If Not String.IsNullOrEmpty(exportPDFFilePath) Then
                     ' The last argument set to False keeps the exported PDF from being opened in a
                     ' viewer.
                     m_xlsWbk.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, exportPDFFilePath, Microsoft.Office.Interop.Excel.XlFixedFormatQuality.xlQualityMinimum, , , , , False)
                 End If
 
-                If printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmail Then
-                    ' Only SendEmail closes Excel here. With SendEmailToPartner it stays open.
+                If printAndSendEmail = CommonModule.PrintAndSendEmail.Email Then
+                    ' Only Email closes Excel here. With PrintAndEmail it stays open.
                     m_xlsApp.Quit()
                 End If
 
@@ -161,7 +161,7 @@ Public Class ExcelDocument : Implements IDisposable
             End If
         Catch ex As Exception
             ' The failure is shown only as a status message and is not rethrown.
-            If printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmailToPartner OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmail Then
+            If printAndSendEmail = CommonModule.PrintAndSendEmail.PrintAndEmail OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.Email Then
                 Delegates.SetMDITempStatusWithColor.Invoke(Telbebex.Resources.Dictionary.GetResource("strEmailSendingError"), Color.Red)
             End If
         End Try
@@ -175,7 +175,7 @@ Public Class ExcelDocument : Implements IDisposable
     ''' Does not print. It can store printTable in a hidden sheet, then export and e-mail like
     ''' PrintDocument. Errors in that part are rethrown after the status message.
     ''' </summary>
-    Public Sub PrintPreviewExcelDocument(ByVal param As String, Optional ByVal printTable As DataTable = Nothing, Optional ByVal exportPDFFilePath As String = "", Optional ByRef printAndSendEmail As CommonModule.PrintAndSendEmail = CommonModule.PrintAndSendEmail.None)
+    Public Sub PrintPreviewExcelDocument(ByVal param As String, Optional ByVal printTable As DataTable = Nothing, Optional ByVal exportPDFFilePath As String = "", Optional ByRef printAndSendEmail As CommonModule.PrintAndSendEmail = CommonModule.PrintAndSendEmail.No)
         Try
             ' A Nothing param makes Trim throw, and the empty catch ignores it.
             If Not String.IsNullOrEmpty(param.Trim) Then
@@ -209,12 +209,12 @@ Public Class ExcelDocument : Implements IDisposable
 
             End If
 
-            If printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmail OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmailToPartner Then
+            If printAndSendEmail = CommonModule.PrintAndSendEmail.Email OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.PrintAndEmail Then
                 If Not String.IsNullOrEmpty(exportPDFFilePath) Then
                     m_xlsWbk.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, exportPDFFilePath, Microsoft.Office.Interop.Excel.XlFixedFormatQuality.xlQualityMinimum, , , , , False)
                 End If
 
-                If printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmail Then
+                If printAndSendEmail = CommonModule.PrintAndSendEmail.Email Then
                     m_xlsApp.Quit()
                 End If
 
@@ -240,7 +240,7 @@ Public Class ExcelDocument : Implements IDisposable
             End If
 
         Catch ex As Exception
-            If printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmailToPartner OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.SendEmail Then
+            If printAndSendEmail = CommonModule.PrintAndSendEmail.PrintAndEmail OrElse printAndSendEmail = CommonModule.PrintAndSendEmail.Email Then
                 Delegates.SetMDITempStatusWithColor.Invoke(Telbebex.Resources.Dictionary.GetResource("strEmailSendingError"), Color.Red)
             End If
             Throw
@@ -267,12 +267,11 @@ Public Class ExcelDocument : Implements IDisposable
         ' Fields start empty so a skipped file returns empty strings. Author is not set here and
         ' stays Nothing.
         excelDocument.Caption = String.Empty
-        excelDocument.Caption = String.Empty
         excelDocument.Country = String.Empty
         excelDocument.Description = String.Empty
         excelDocument.FilePath = String.Empty
         excelDocument.Type = String.Empty
-        excelDocument.VisualStyle = CommonModule.TDocStyles.Default
+        excelDocument.VisualStyle = CommonModule.TDocStyles.Classic
 
         Select Case documentType
             Case DocumentTypeStruct.Templates
@@ -326,7 +325,7 @@ Public Class ExcelDocument : Implements IDisposable
     Friend Shared Function GetWorkSheetInfo(ByVal filename As String, ByVal isTemplate As Boolean) As ExcelDocumentsDetails
 
         Dim documentsDetails As New ExcelDocumentsDetails
-        Dim IXlsEngine As New xlsgen.CoXlsEngine
+        Dim xlsEngine As New xlsgen.CoXlsEngine
         Dim book As xlsgen.IXlsWorkbook = Nothing
 
         documentsDetails.Caption = String.Empty
@@ -334,7 +333,7 @@ Public Class ExcelDocument : Implements IDisposable
         Try
             If File.Exists(filename) Then
 
-                book = IXlsEngine.OpenInMemory(filename, IXlsEngine.helpers.ILockBytes_New)
+                book = xlsEngine.OpenInMemory(filename, xlsEngine.helpers.ILockBytes_New)
 
                 ' An empty workbook returns an empty Caption with the other fields left Nothing.
                 If book.WorksheetCount > 0 Then
@@ -354,7 +353,7 @@ Public Class ExcelDocument : Implements IDisposable
 
                     documentsDetails.Author = book.WorksheetByIndex(1).Label(8, 26)
 
-                    documentsDetails.VisualStyle = CommonModule.TDocStyles.Default
+                    documentsDetails.VisualStyle = CommonModule.TDocStyles.Classic
                 End If
             End If
 
@@ -368,7 +367,7 @@ Public Class ExcelDocument : Implements IDisposable
                 book.Close()
             End If
             book = Nothing
-            IXlsEngine = Nothing
+            xlsEngine = Nothing
         End Try
         Return documentsDetails
     End Function

@@ -67,12 +67,12 @@ Public Class ExternalApplication
     End Sub
 
     Public Function GetExternalExeDetails() As ExternalExeDetails
-        Dim appName As ExternalExeDetails
-        appName.Caption = GetExternalApplicationNameByPath()
-        appName.Type = String.Empty
-        appName.Description = String.Empty
-        appName.FileName = m_filePath
-        Return appName
+        Dim details As ExternalExeDetails
+        details.Caption = GetExternalApplicationNameByPath()
+        details.Type = String.Empty
+        details.Description = String.Empty
+        details.FileName = m_filePath
+        Return details
     End Function
 
     ''' <summary>
