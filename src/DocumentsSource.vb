@@ -48,7 +48,7 @@ Public Class DocumentsSource
 
         Dim acctNumbers As New List(Of Integer)
         Dim dates As New List(Of Date)
-        Dim objectNumbers As New List(Of Integer)
+        Dim partnerIDs As New List(Of Integer)
         Dim operatorID As Integer
         Dim invoiceOperatorID As Integer?
 
@@ -108,7 +108,7 @@ Public Class DocumentsSource
                 ' Only the first date, partner and operator group of each number is kept.
                 If reader.Read() Then
                     dates.Add(reader!date)
-                    objectNumbers.Add(reader!partnerID)
+                    partnerIDs.Add(reader!partnerID)
                     operatorID = reader!operatorID
                 End If
                 reader.Close()
@@ -122,7 +122,7 @@ Public Class DocumentsSource
         Catch ex As Exception
         End Try
 
-        Return GetDocumentData(operType, acctNumbers.ToArray, dates.ToArray, objectNumbers.ToArray, True, groupData, docNumber, invoiceOperatorID)
+        Return GetDocumentData(operType, acctNumbers.ToArray, dates.ToArray, partnerIDs.ToArray, True, groupData, docNumber, invoiceOperatorID)
 
     End Function
 
@@ -130,7 +130,7 @@ Public Class DocumentsSource
 
         Dim acctNumbers As New List(Of Integer)
         Dim dates As New List(Of Date)
-        Dim objectNumbers As New List(Of Integer)
+        Dim partnerIDs As New List(Of Integer)
         Dim operatorID As Integer
         Dim invoiceOperatorID As Integer?
 
@@ -161,7 +161,7 @@ Public Class DocumentsSource
                 reader = dbConnection.ExecuteReader(SQL, params)
                 If reader.Read() Then
                     dates.Add(reader!date)
-                    objectNumbers.Add(reader!partnerID)
+                    partnerIDs.Add(reader!partnerID)
                     operatorID = reader!operatorID
                 End If
                 reader.Close()
@@ -173,7 +173,7 @@ Public Class DocumentsSource
         Catch ex As Exception
         End Try
 
-        Return GetDocumentData(operType, acctNumbers.ToArray, dates.ToArray, objectNumbers.ToArray, _
+        Return GetDocumentData(operType, acctNumbers.ToArray, dates.ToArray, partnerIDs.ToArray, _
             True, groupData, docNumber, invoiceOperatorID)
 
     End Function
@@ -181,7 +181,7 @@ Public Class DocumentsSource
     Public Function GetReceiptData(ByVal operType As CommonModule.TOperType, ByVal docNumber As Integer) As DataSet
 
         Dim dates(0) As Date
-        Dim objectID(0) As Integer
+        Dim partnerID(0) As Integer
         Dim operatorID As Integer
 
         ' Greece, Macedonia and Canada use the separate layout built by GetUSADocumentData.
@@ -193,13 +193,13 @@ Public Class DocumentsSource
             dates(0) = dbConnection.ExecuteScalar("SELECT [Date] FROM operations WHERE OperType = ? AND Acct = ?", _
                 New Object() {GetStoredOperType(operType), docNumber})
 
-            objectID(0) = dbConnection.ExecuteScalar("SELECT PartnerID FROM operations WHERE OperType = ? AND Acct = ?", _
+            partnerID(0) = dbConnection.ExecuteScalar("SELECT PartnerID FROM operations WHERE OperType = ? AND Acct = ?", _
                 New Object() {GetStoredOperType(operType), docNumber})
 
             operatorID = dbConnection.ExecuteScalar("SELECT OperatorID FROM operations WHERE OperType = ? AND Acct = ?", _
                 New Object() {GetStoredOperType(operType), docNumber})
 
-            Return GetDocumentData(operType, New Integer() {docNumber}, dates, objectID, _
+            Return GetDocumentData(operType, New Integer() {docNumber}, dates, partnerID, _
                                    False, False, String.Empty, operatorID)
         End If
 
@@ -208,7 +208,7 @@ Public Class DocumentsSource
     Public Function GetPaymentData(ByVal operType As CommonModule.TOperType, ByVal docNumber As Integer, ByVal paidAmount As Double, Optional ByVal paymentDocNo As Long = -1) As DataSet
 
         Dim dates(0) As Date
-        Dim objectID(0) As Integer
+        Dim partnerID(0) As Integer
         Dim operatorID As Integer
 
         ' Both values stay on the instance and also affect later calls that build a Payment table.
@@ -220,13 +220,13 @@ Public Class DocumentsSource
             dates(0) = dbConnection.ExecuteScalar("SELECT [Date] FROM operations WHERE OperType = ? AND Acct = ?", _
                 New Object() {CInt(operType), docNumber})
 
-            objectID(0) = dbConnection.ExecuteScalar("SELECT PartnerID FROM operations WHERE OperType = ? AND Acct = ?", _
+            partnerID(0) = dbConnection.ExecuteScalar("SELECT PartnerID FROM operations WHERE OperType = ? AND Acct = ?", _
                 New Object() {CInt(operType), docNumber})
 
             operatorID = dbConnection.ExecuteScalar("SELECT OperatorID FROM operations WHERE OperType = ? AND Acct = ?", _
                 New Object() {CInt(operType), docNumber})
 
-            Return GetDocumentData(operType, New Integer() {docNumber}, dates, objectID, False, False, String.Empty, operatorID)
+            Return GetDocumentData(operType, New Integer() {docNumber}, dates, partnerID, False, False, String.Empty, operatorID)
         End If
 
     End Function
@@ -234,13 +234,13 @@ Public Class DocumentsSource
     Public Function GetAdvancePaymentData(ByVal docNumber As Integer, Optional ByVal paidAmount As Double = -1) As DataSet
 
         Dim dates(0) As Date
-        Dim objectID(0) As Integer
+        Dim partnerID(0) As Integer
         Dim operatorID As Integer
 
         Me.paidAmount = paidAmount
 
         ' The partner comes from payments; the date and operator come from operations.
-        objectID(0) = dbConnection.ExecuteScalar("SELECT PartnerID FROM payments WHERE OperType = ? AND Acct = ?", _
+        partnerID(0) = dbConnection.ExecuteScalar("SELECT PartnerID FROM payments WHERE OperType = ? AND Acct = ?", _
             New Object() {CInt(TOperType.AdvancePayment), docNumber})
 
         dates(0) = dbConnection.ExecuteScalar("SELECT [Date] FROM operations WHERE OperType = ? AND Acct = ?", _
@@ -249,7 +249,7 @@ Public Class DocumentsSource
         operatorID = dbConnection.ExecuteScalar("SELECT OperatorID FROM operations WHERE OperType = ? AND Acct = ?", _
                 New Object() {CInt(TOperType.AdvancePayment), docNumber})
 
-        Return GetDocumentData(TOperType.AdvancePayment, New Integer() {docNumber}, dates, objectID, False, False, String.Empty, operatorID)
+        Return GetDocumentData(TOperType.AdvancePayment, New Integer() {docNumber}, dates, partnerID, False, False, String.Empty, operatorID)
 
     End Function
 
@@ -263,14 +263,14 @@ Public Class DocumentsSource
         Dim rowMyCompany As ChangePricesDataSet.MyCompanyRow
         Dim rowItemPrices As ChangePricesDataSet.ItemPricesRow
 
-        Dim CurrentUserID As Integer = config.GetObjectRegID(config.ActiveUserID)
+        Dim companyID As Integer = config.GetObjectRegID(config.ActiveUserID)
 
         Dim selectStatement As String
 
         ' A user with a registration of its own gets that company block; otherwise the default
         ' registration is used.
-        If CurrentUserID > 0 Then
-            selectStatement = "ID = " & CurrentUserID
+        If companyID > 0 Then
+            selectStatement = "ID = " & companyID
         Else
             selectStatement = "IsDefault = -1"
         End If
@@ -354,12 +354,12 @@ Public Class DocumentsSource
         Dim dsChangePrices As New ChangePricesDataSet
         Dim rowItemPrices As ChangePricesDataSet.ItemPricesRow
 
-        Dim CurrentUserID As Integer = config.GetObjectRegID(config.ActiveUserID)
+        Dim companyID As Integer = config.GetObjectRegID(config.ActiveUserID)
 
         Dim selectStatement As String
 
-        If CurrentUserID > 0 Then
-            selectStatement = "ID = " & CurrentUserID
+        If companyID > 0 Then
+            selectStatement = "ID = " & companyID
         Else
             selectStatement = "IsDefault = -1"
         End If
@@ -559,7 +559,7 @@ Public Class DocumentsSource
 
         objDataset.Tables.Clear()
 
-        Dim hasFiscalParametrs As Boolean
+        Dim hasFiscalParameters As Boolean
 
         Dim objectOperatorID As Integer
         ' The company block comes from the registration tied to the document's operator when one
@@ -618,7 +618,7 @@ Public Class DocumentsSource
             ' A partner whose Note2 starts with "OSS=" switches the header, VAT groups and details
             ' to the OSS variants. In those variants the VAT rate is derived from each line's
             ' prices.
-            hasFiscalParametrs = Regex.Match(IIf(IsDBNull(objDataset.Tables("Partner").Rows(0)("Note2")), String.Empty, objDataset.Tables("Partner").Rows(0)("Note2")), "^OSS\=(.*)").Success
+            hasFiscalParameters = Regex.Match(IIf(IsDBNull(objDataset.Tables("Partner").Rows(0)("Note2")), String.Empty, objDataset.Tables("Partner").Rows(0)("Note2")), "^OSS\=(.*)").Success
         End If
 
         Dim sumTotal, sumVATTotal As Double
@@ -714,7 +714,7 @@ Public Class DocumentsSource
             " d.Provider, d.Reason, d.Description, d.Place"
 
 
-        If hasFiscalParametrs Then
+        If hasFiscalParameters Then
             ' The documents rows of the first number are collapsed into one row per set of invoice
             ' fields; MAX(Acct) and MIN(OperType) are the keys joined to operations. The OSS
             ' variant keeps DocumentType so the header can be filtered by it.
@@ -732,7 +732,7 @@ Public Class DocumentsSource
         End If
 
         If isInvoice Then
-            If hasFiscalParametrs Then
+            If hasFiscalParameters Then
                 ' The join is inner, so invoice headers need a documents row with the given
                 ' InvoiceNumber. OSS headers also need the OSS document type that matches the
                 ' operation.
@@ -807,7 +807,7 @@ Public Class DocumentsSource
         End If
 
         ' Without OSS, VAT groups follow each good's tax group.
-        If Not hasFiscalParametrs Then
+        If Not hasFiscalParameters Then
             SQL = String.Format("SELECT vg.Name, vg.VATValue AS VATPercent, " &
                                 "SUM(o.Qtty * o.PriceOut) AS SubTotal, SUM(o.Qtty * o.VatOut) AS VATSubTotal " &
                                 "FROM vatgroups vg, operations o, goods g " &
@@ -872,7 +872,7 @@ Public Class DocumentsSource
         If operType = TOperType.Production Then
             SQL = GetProductionDetailsSQL(operType, numbers)
         Else
-            SQL = GetOperationDetailsSQL(operType, groupInvoiceData, numbers, hasFiscalParametrs)
+            SQL = GetOperationDetailsSQL(operType, groupInvoiceData, numbers, hasFiscalParameters)
         End If
 
         dbConnection.FillDataset(SQL, objDataset, New String() {"OperationDetails"}, numbers)
@@ -1406,7 +1406,7 @@ Public Class DocumentsSource
                         Return sum
                     End If
                 Case TOperType.TransferBetweenStores, TOperType.TransferBetweenMOL
-                    If config.HideDeliveryPrices AndAlso config.TransferPriceOut = 0 Then
+                    If config.HideDeliveryPrices AndAlso config.TransferPriceOut = Configuration.TTransferPrice.purchasePrice Then
                         sum = 0.0
                         Return sum
                     End If
@@ -1416,7 +1416,7 @@ Public Class DocumentsSource
                         Return sum
                     End If
                 Case TOperType.Revision
-                    If config.HideDeliveryPrices AndAlso config.RevisionPaymentType = 0 Then
+                    If config.HideDeliveryPrices AndAlso config.RevisionPaymentType = Configuration.TRevisionPaymentType.PurchasePrice Then
                         sum = 0.0
                         Return sum
                     End If
@@ -1876,7 +1876,7 @@ Public Class DocumentsSource
 
             Dim count As Integer = dbConnection.ExecuteScalar(SQL, objNumbers)
 
-            retValue = NumberToText.Convert(count, TLanguage.Russian, TCountry.Russia)
+            retValue = NumberToText.Convert(count, TLanguage.lgRussian, TCountry.Russia)
 
             ' count \ 10 is 1 only for 10 to 19, which always take the plural form. Otherwise the
             ' last digit picks the form: 21 is singular, 23 takes the 2-4 form and 25 is plural.
@@ -1926,7 +1926,7 @@ Public Class DocumentsSource
             ' SUM may be fractional; the Integer conversion rounds it to a whole number.
             Dim count As Integer = dbConnection.ExecuteScalar(SQL, objNumbers)
 
-            retValue = NumberToText.Convert(count, TLanguage.Russian, TCountry.Russia)
+            retValue = NumberToText.Convert(count, TLanguage.lgRussian, TCountry.Russia)
 
             Dim j As Integer = count \ 10
             If j = 1 Then
@@ -2395,18 +2395,18 @@ Public Class DocumentsSource
     ''' Maps TPaymentType to the code used in field N; types without a case fall back to 3, the same
     ''' as Transfer.
     ''' </summary>
-    Private Function GetODXPaymentType(ByVal paymentType As Telbebex.Common.CommonModule.TPaymentType) As Int16
+    Private Function GetODXPaymentType(ByVal paymentType As TPaymentType) As Int16
         Select Case paymentType
-            Case Telbebex.Common.CommonModule.TPaymentType.Debit
-                Return CShort(1)
-            Case Telbebex.Common.CommonModule.TPaymentType.Transfer
-                Return CShort(3)
-            Case Telbebex.Common.CommonModule.TPaymentType.Clearing
-                Return CShort(2)
-            Case Telbebex.Common.CommonModule.TPaymentType.Credit
-                Return CShort(5)
+            Case TPaymentType.Debit
+                Return 1
+            Case TPaymentType.Transfer
+                Return 3
+            Case TPaymentType.Clearing
+                Return 2
+            Case TPaymentType.Credit
+                Return 5
             Case Else
-                Return CShort(3)
+                Return 3
         End Select
     End Function
 
