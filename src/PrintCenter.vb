@@ -390,7 +390,7 @@ Public Class PrintCenter
                 viewAllowedDocuments.Dispose()
 
                 Dim viewChooseDocumentsFilter As New DataView(allowedDocuments)
-                viewChooseDocumentsFilter.RowFilter = "Action = 2"
+                viewChooseDocumentsFilter.RowFilter = "Action = " & CInt(TDocumentAction.Choose)
                 If viewChooseDocumentsFilter.Count > 0 Then
                     Dim chooseForm As New ChooseDocumentForm With {.DocumentsTable = allowedDocuments, .EntryID = entryID}
                     chooseForm.ShowDialog()
@@ -490,12 +490,11 @@ Public Class PrintCenter
         viewAllowedDocuments.Dispose()
 
         For I As Integer = 0 To allowedDocuments.Rows.Count - 1
-            ' 0 is TExternalElementType.CrystalDocument.
             Dim elementType As Integer = CInt(allowedDocuments.Rows(I)("Type"))
             Dim filePath As String = FullPath(CStr(allowedDocuments.Rows(I)("FilePath")), CType(elementType, TExternalElementType))
             Dim documentAction As TDocumentAction = CType(allowedDocuments.Rows(I)("Action"), TDocumentAction)
 
-            If elementType = 0 Then
+            If elementType = TExternalElementType.CrystalDocument Then
                 If documentAction <> TDocumentAction.None Then
                     SetSourceDataSetIsOriginalValue(True)
                     If Not isDocumentPrinting Then
@@ -921,8 +920,8 @@ Public Class PrintCenter
                     Else
                         rowDocument("Available") = False
                     End If
-                    rowDocument("DocumentName") = GetDocumentName(fullFilePath, CType(CInt(rowDocument("Type")), TExternalElementType))
-                    rowDocument("DocumentType") = GetDocumentType(CType(CInt(rowDocument("Type")), TExternalElementType))
+                    rowDocument("DocumentName") = GetDocumentName(fullFilePath, CType(rowDocument("Type"), TExternalElementType))
+                    rowDocument("DocumentType") = GetDocumentType(CType(rowDocument("Type"), TExternalElementType))
 
                     Busy(True)
                 Next
@@ -953,8 +952,8 @@ Public Class PrintCenter
     End Sub
 
     Private Function ClearConfigDataSet() As DataSet
-        Dim d2 As DataSet = Me.m_dsConfig.Copy
-        With d2
+        Dim configCopy As DataSet = Me.m_dsConfig.Copy
+        With configCopy
             ' The relation is removed before the Entry table, because DataTableCollection.Remove
             ' throws for a table that takes part in a relation. Entry is rebuilt from the embedded
             ' EntryPoints.xml on every load, so it is never written.
@@ -974,7 +973,7 @@ Public Class PrintCenter
                 .Tables("Document").Columns.Remove("Available")
             End If
         End With
-        Return d2
+        Return configCopy
     End Function
 
     ''' <summary>
@@ -1011,21 +1010,21 @@ Public Class PrintCenter
                 fileName = Dictionary.GetResource(fileName)
             End If
             Select Case visualStyle
-                Case TDocStyles.ColorStyle
+                Case TDocStyles.DesertYellow
                     fileName = fileName & " (" & Dictionary.GetResource("strDocStyle01") & ")"
-                Case TDocStyles.BlackAndWhiteStyle
+                Case TDocStyles.ForestGreen
                     fileName = fileName & " (" & Dictionary.GetResource("strDocStyle02") & ")"
-                Case TDocStyles.ElegantStyle
+                Case TDocStyles.VolcanoRed
                     fileName = fileName & " (" & Dictionary.GetResource("strDocStyle03") & ")"
-                Case TDocStyles.CorporateStyle
+                Case TDocStyles.TurquoiseBlue
                     fileName = fileName & " (" & Dictionary.GetResource("strDocStyle04") & ")"
-                Case TDocStyles.TechnicalStyle
+                Case TDocStyles.NeutralGray
                     fileName = fileName & " (" & Dictionary.GetResource("strDocStyle05") & ")"
-                Case TDocStyles.VioletStyle
+                Case TDocStyles.Logo
                     fileName = fileName & " (" & Dictionary.GetResource("strDocStyle06") & ")"
-                Case TDocStyles.ModernStyle
+                Case TDocStyles.Matrix
                     fileName = fileName & " (" & Dictionary.GetResource("strDocStyle07") & ")"
-                Case TDocStyles.SpecialStyle
+                Case TDocStyles.Special
                     fileName = fileName & " (" & Dictionary.GetResource("strSpecial") & ")"
             End Select
         End If
@@ -1554,12 +1553,12 @@ Public Class PrintCenter
             If Not table.Columns.Contains("Picture") Then
                 table.Columns.Add("Picture", System.Type.GetType("System.Byte[]"))
             End If
-            Dim FILE_NAME As String = m_config.LogoName
-            If FILE_NAME = String.Empty Then
+            Dim logoFileName As String = m_config.LogoName
+            If logoFileName = String.Empty Then
                 Return
             End If
 
-            Dim fs As New System.IO.FileStream(FILE_NAME, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+            Dim fs As New System.IO.FileStream(logoFileName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
             Dim br As New BinaryReader(fs)
             Dim imageBytes As Byte() = br.ReadBytes(Convert.ToInt32(br.BaseStream.Length))
             br.Close()
@@ -1583,7 +1582,7 @@ Public Class PrintCenter
         End If
         Try
             If m_printAndSendEmail = PrintAndSendEmail.PrintAndEmail OrElse m_printAndSendEmail = PrintAndSendEmail.Email Then
-                Dim fileFormatPDF As CrystalDecisions.Shared.ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
+                Dim exportFormat As CrystalDecisions.Shared.ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
                 If EmailProperties.Attachments.Count = 0 Then
                     EmailProperties.Attachments.Add(New EmailFields.Attachment)
                 End If
@@ -1609,13 +1608,13 @@ Public Class PrintCenter
                             EmailProperties.Attachments(0).FileName.Substring(0, EmailProperties.Attachments(0).FileName.LastIndexOf(".")) & ".xls"
                         EmailProperties.Attachments(0).Type =
                             New System.Net.Mime.ContentType("application/vnd.ms-excel")
-                        fileFormatPDF = CrystalDecisions.Shared.ExportFormatType.Excel
+                        exportFormat = CrystalDecisions.Shared.ExportFormatType.Excel
                     Else
                         EmailProperties.Attachments(0).FileName =
                             EmailProperties.Attachments(0).FileName.Substring(0, EmailProperties.Attachments(0).FileName.LastIndexOf(".")) & ".pdf"
                         EmailProperties.Attachments(0).Type =
                             New System.Net.Mime.ContentType("application/pdf")
-                        fileFormatPDF = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
+                        exportFormat = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
                     End If
                     If emailDialog.AddSpecialOffer Then
                         If File.Exists(Path.Combine(GetApplicationDataPath, "SpecialOffer.pdf")) Then
@@ -1637,7 +1636,7 @@ Public Class PrintCenter
                             EmailProperties.Attachments(1).Stream = ms
                         End If
                     End If
-                    EmailProperties.Attachments(0).Stream = ExportCrystalReport(crDocument.ReportDocument, fileFormatPDF)
+                    EmailProperties.Attachments(0).Stream = ExportCrystalReport(crDocument.ReportDocument, exportFormat)
                     EmailQueue.Enqueue(EmailProperties.Clone)
                     Email.SendMailTask()
                     Application.DoEvents()

@@ -183,8 +183,7 @@ Partial Public Class PrintController
                     ' The new document is attached to the operation selected in the operations
                     ' grid. That grid allows only one selected row, so index 0 is the current
                     ' operation.
-                    printCenter.AddDocument(DirectCast(form.SelectedDocument, _
-                                                       Global.Telbebex.PrintCenter.DocumentDetails), _
+                    printCenter.AddDocument(form.SelectedDocument, _
                                             CInt(dgOperations.SelectedRows(0).Cells("clnEntryID") _
                                                     .Value))
                     ' Adding leaves the placeholder row without a FilePath, so it is removed here.
@@ -200,8 +199,7 @@ Partial Public Class PrintController
                 Dim mode As Integer = CInt(dgDocuments.Rows(e.RowIndex).Cells("clnAction").Value)
                 form.SelectedDocument = currentDocumentDetails
                 If form.ShowDialog = DialogResult.OK Then
-                    printCenter.EditDocument(DirectCast(form.SelectedDocument, _
-                                                        Global.Telbebex.PrintCenter.DocumentDetails), mode)
+                    printCenter.EditDocument(form.SelectedDocument, mode)
                 End If
             End If
             ' Apply is enabled even when the dialog was cancelled.
@@ -454,7 +452,7 @@ Partial Public Class PrintController
                 btnPreview.Location = New Point(900, 120)
                 btnPrint.Location = New Point(900, 147)
 
-            Case CommonModule.TLanguage.cnGreek
+            Case CommonModule.TLanguage.lgGreek
                 btnSave.Width = 83
                 btnCancel.Width = 83
                 btnApply.Width = 83
@@ -469,7 +467,7 @@ Partial Public Class PrintController
                 btnPreview.Location = New Point(898, 120)
                 btnPrint.Location = New Point(898, 147)
 
-            Case CommonModule.TLanguage.cnTurkish
+            Case CommonModule.TLanguage.lgTurkish
                 ' With 90-wide buttons at x 902, the right edge reaches 992, past the 989 client
                 ' width, so the form is widened to 1010.
                 Me.Width = 1010
