@@ -87,19 +87,19 @@ Public Class DocumentSelectionForm
                 ' A DBNull NoFilters counts as False.
                 details.NoFilters = Not IsDBNull(row("NoFilters")) AndAlso CBool(row("NoFilters"))
                 Select Case CInt(row("DocumentType"))
-                    Case TAttendanceDocumentType.adtCrystalDocument
+                    Case PrintCenter.TExternalElementType.CrystalDocument
                         details.DocumentType = PrintCenter.TExternalElementType.CrystalDocument
-                    Case TAttendanceDocumentType.adtExcelDocument
+                    Case PrintCenter.TExternalElementType.ExcelDocument
                         details.DocumentType = PrintCenter.TExternalElementType.ExcelDocument
-                    Case TAttendanceDocumentType.adtExternalApplication
+                    Case PrintCenter.TExternalElementType.ExternalApplication
                         details.DocumentType = PrintCenter.TExternalElementType.ExternalApplication
-                    Case TAttendanceDocumentType.adtUserReportDocument
+                    Case PrintCenter.TExternalElementType.UserReportsDocument
                         details.DocumentType = PrintCenter.TExternalElementType.UserReportsDocument
                 End Select
                 details.VisualStyle = CType(CInt(row("VisualStyle")), TDocStyles)
 
-                ' Rows whose style is dtUnknown are never shown.
-                If details.VisualStyle <> TDocStyles.dtUnknown Then
+                ' Rows whose style is Undefined are never shown.
+                If details.VisualStyle <> TDocStyles.Undefined Then
                     FillTree(tvDocuments, Nothing, TranslatedDetails(details), chbTreeView.Checked)
                 End If
             Next
@@ -144,28 +144,28 @@ Public Class DocumentSelectionForm
             ' as two distinguishable nodes, e.g. "Invoice (<strDocStyle01 text>)".
             Select Case CType(translated.VisualStyle, TDocStyles)
 
-                Case TDocStyles.dtMonochrome
+                Case TDocStyles.DesertYellow
                     translated.Name &= " (" & Telbebex.Resources.Dictionary.GetResource("strDocStyle01") & ")"
 
-                Case TDocStyles.dtSketch
+                Case TDocStyles.ForestGreen
                     translated.Name &= " (" & Telbebex.Resources.Dictionary.GetResource("strDocStyle02") & ")"
 
-                Case TDocStyles.dtSketchLines
+                Case TDocStyles.VolcanoRed
                     translated.Name &= " (" & Telbebex.Resources.Dictionary.GetResource("strDocStyle03") & ")"
 
-                Case TDocStyles.dtTechnical
+                Case TDocStyles.TurquoiseBlue
                     translated.Name &= " (" & Telbebex.Resources.Dictionary.GetResource("strDocStyle04") & ")"
 
-                Case TDocStyles.dtBrilliant
+                Case TDocStyles.NeutralGray
                     translated.Name &= " (" & Telbebex.Resources.Dictionary.GetResource("strDocStyle05") & ")"
 
-                Case TDocStyles.dtMetallic
+                Case TDocStyles.Logo
                     translated.Name &= " (" & Telbebex.Resources.Dictionary.GetResource("strDocStyle06") & ")"
 
-                Case TDocStyles.dtBlue
+                Case TDocStyles.Matrix
                     translated.Name &= " (" & Telbebex.Resources.Dictionary.GetResource("strDocStyle07") & ")"
 
-                Case TDocStyles.dtSpecial
+                Case TDocStyles.Special
                     translated.Name &= " (" & Telbebex.Resources.Dictionary.GetResource("strSpecial") & ")"
 
             End Select
@@ -208,17 +208,17 @@ Public Class DocumentSelectionForm
     ''' "Sales\Monthly\" gives the key "Sales", then "Monthly", then an empty Group, which adds the
     ''' leaf.
     ''' </summary>
-    Private Sub FillTree(ByRef tvControl As MITreeView, ByVal tnBase As TreeNode, ByVal viewX As PrintCenter.DocumentDetails, ByVal treeViewMode As Boolean)
+    Private Sub FillTree(ByRef tvControl As MITreeView, ByVal tnBase As TreeNode, ByVal documentDetails As PrintCenter.DocumentDetails, ByVal treeViewMode As Boolean)
 
         Dim tnNoCategory As New TreeNode
 
         ' TranslateReportType turns an empty group into "\", so the "\" test is what sends
         ' ungrouped documents to the top level.
-        If viewX.Group.Trim = "" Or viewX.Group.Trim = "\" Or treeViewMode = False Then
-            tnNoCategory.Text = viewX.Name
-            tnNoCategory.Name = viewX.Name
+        If documentDetails.Group.Trim = "" Or documentDetails.Group.Trim = "\" Or treeViewMode = False Then
+            tnNoCategory.Text = documentDetails.Name
+            tnNoCategory.Name = documentDetails.Name
 
-            Select Case viewX.DocumentType
+            Select Case documentDetails.DocumentType
                 Case PrintCenter.TExternalElementType.CrystalDocument
                     tnNoCategory.ImageIndex = 3
                 Case PrintCenter.TExternalElementType.ExcelDocument
@@ -229,7 +229,7 @@ Public Class DocumentSelectionForm
                     tnNoCategory.ImageIndex = 5
             End Select
 
-            tnNoCategory.Tag = viewX
+            tnNoCategory.Tag = documentDetails
 
             If tnBase Is Nothing Then
                 tvControl.Nodes.Add(tnNoCategory)
@@ -244,13 +244,13 @@ Public Class DocumentSelectionForm
         ' The trailing "\" added by TranslateReportType means a normal path always takes the
         ' IndexOf branch. The Else branch only handles a group string that has no separator at
         ' all.
-        i = viewX.Group.IndexOf("\")
+        i = documentDetails.Group.IndexOf("\")
         If i > -1 Then
-            strKey = viewX.Group.Substring(0, i)
-            viewX.Group = viewX.Group.Substring(i + 1)
+            strKey = documentDetails.Group.Substring(0, i)
+            documentDetails.Group = documentDetails.Group.Substring(i + 1)
         Else
-            strKey = viewX.Group
-            viewX.Group = ""
+            strKey = documentDetails.Group
+            documentDetails.Group = ""
         End If
 
         ' Nodes.Find matches on Name with searchAllChildren False, so an existing group is reused
@@ -263,7 +263,7 @@ Public Class DocumentSelectionForm
         End If
 
         If tnFound.Length > 0 Then
-            FillTree(tvControl, tnFound(0), viewX, treeViewMode)
+            FillTree(tvControl, tnFound(0), documentDetails, treeViewMode)
             Exit Sub
         End If
 
@@ -280,7 +280,7 @@ Public Class DocumentSelectionForm
             tnBase.Nodes.Add(tnNoCategory)
         End If
 
-        FillTree(tvControl, tnNoCategory, viewX, treeViewMode)
+        FillTree(tvControl, tnNoCategory, documentDetails, treeViewMode)
 
     End Sub
 
@@ -298,11 +298,11 @@ Public Class DocumentSelectionForm
             Case -1, 0
                 filter = String.Empty
             Case 1
-                filter = "DocumentType = " & CType(TAttendanceDocumentType.adtCrystalDocument, Integer)
+                filter = "DocumentType = " & CType(PrintCenter.TExternalElementType.CrystalDocument, Integer)
             Case 2
-                filter = "DocumentType = " & CType(TAttendanceDocumentType.adtExcelDocument, Integer)
+                filter = "DocumentType = " & CType(PrintCenter.TExternalElementType.ExcelDocument, Integer)
             Case 3
-                filter = "DocumentType = " & CType(TAttendanceDocumentType.adtUserReportDocument, Integer)
+                filter = "DocumentType = " & CType(PrintCenter.TExternalElementType.UserReportsDocument, Integer)
             Case Else
                 Throw New Exception("Unhandled document type.")
         End Select
@@ -356,7 +356,7 @@ Public Class DocumentSelectionForm
     Private Sub LoadExternalApps()
         Dim rkExtApps As RegistryKey
 
-        Dim rpc As New PrintCenter.DocumentDetails
+        Dim details As New PrintCenter.DocumentDetails
 
         tvExtApplications.Nodes.Clear()
 
@@ -364,13 +364,13 @@ Public Class DocumentSelectionForm
 
         If Not rkExtApps Is Nothing Then
             For Each strValueName As String In rkExtApps.GetValueNames
-                rpc.Name = strValueName
-                rpc.Path = rkExtApps.GetValue(strValueName).ToString
-                rpc.DocumentType = PrintCenter.TExternalElementType.ExternalApplication
-                rpc.Description = String.Empty
-                rpc.Group = String.Empty
+                details.Name = strValueName
+                details.Path = rkExtApps.GetValue(strValueName).ToString
+                details.DocumentType = PrintCenter.TExternalElementType.ExternalApplication
+                details.Description = String.Empty
+                details.Group = String.Empty
 
-                FillTree(tvExtApplications, Nothing, TranslatedDetails(rpc), False)
+                FillTree(tvExtApplications, Nothing, TranslatedDetails(details), False)
             Next
 
             'Close
@@ -671,10 +671,10 @@ Public Class DocumentSelectionForm
     Private Sub tvDocuments_AfterSelect(ByVal sender As Object, _
                 ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvDocuments.AfterSelect
         If Not e.Node.Tag Is Nothing Then
-            Dim dd As PrintCenter.DocumentDetails = CType(e.Node.Tag, _
+            Dim details As PrintCenter.DocumentDetails = CType(e.Node.Tag, _
                                                           PrintCenter.DocumentDetails)
-            lblDescription.Text = dd.Description
-            Select Case dd.DocumentType
+            lblDescription.Text = details.Description
+            Select Case details.DocumentType
                 Case PrintCenter.TExternalElementType.CrystalDocument
                     ' The tree's default SelectedImageIndex is the closed folder. Setting it per
                     ' type keeps the document icon while the node is selected.
@@ -730,7 +730,7 @@ Public Class DocumentSelectionForm
 
     End Sub
 
-    Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) _
+    Private Sub btnLoad_Click(ByVal sender As Object, ByVal e As System.EventArgs) _
         Handles btnLoad.Click
 
         ' Tab 0 is documents and tab 1 is external applications. With a group node or nothing

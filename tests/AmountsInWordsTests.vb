@@ -28,10 +28,10 @@ Public Class AmountsInWordsTests
 
     <Fact>
     Public Sub RussianSaysRovnoForWholeRoublesAndKopecksInDigits()
-        Assert.Equal("двадцать один рубль ровно", Words(21, TLanguage.Russian, TCountry.Russia))
-        Assert.Equal("одиннадцать рублей ровно", Words(11, TLanguage.Russian, TCountry.Russia))
-        Assert.Equal("две тысячи два рубля 02 копейки", Words(2002.02, TLanguage.Russian, TCountry.Russia))
-        Assert.Equal("один миллион двести тридцать четыре тысячи пятьсот шестьдесят семь рублей 89 копеек", Words(1234567.89, TLanguage.Russian, TCountry.Russia))
+        Assert.Equal("двадцать один рубль ровно", Words(21, TLanguage.lgRussian, TCountry.Russia))
+        Assert.Equal("одиннадцать рублей ровно", Words(11, TLanguage.lgRussian, TCountry.Russia))
+        Assert.Equal("две тысячи два рубля 02 копейки", Words(2002.02, TLanguage.lgRussian, TCountry.Russia))
+        Assert.Equal("один миллион двести тридцать четыре тысячи пятьсот шестьдесят семь рублей 89 копеек", Words(1234567.89, TLanguage.lgRussian, TCountry.Russia))
     End Sub
 
     <Fact>

@@ -4,74 +4,45 @@ Imports Telbebex.Resources
 Namespace Common
 
     ''' <summary>
-    ''' Types and helpers shared by the whole program. Several enums are known to the callers under
-    ''' more than one name; the aliases share one value.
+    ''' Types and helpers shared by the whole program.
     ''' </summary>
     Public Module CommonModule
 
 #Region "Enums"
         ''' <summary>
-        ''' 0 is no style, 1..7 are the styles strDocStyle01..07, 8 is strSpecial. The five naming
-        ''' schemes of the callers are aliases of these values; -1 marks an unknown style.
+        ''' 0 is the classic style, 1..7 are the styles strDocStyle01..07, 8 is strSpecial; -1 marks
+        ''' an unknown style. A styled template is named after its style, e.g.
+        ''' InvoiceForestGreen.rpt.
         ''' </summary>
         Public Enum TDocStyles
-            dtUnknown = -1
-            dsUndefined = -1
-            [Default] = 0
+            Undefined = -1
             Classic = 0
-            ColorStyle = 1
-            dtMonochrome = 1
-            dsNewDefault = 1
             DesertYellow = 1
-            BlackAndWhiteStyle = 2
-            dtSketch = 2
-            dsNewBlue = 2
             ForestGreen = 2
-            ElegantStyle = 3
-            dtSketchLines = 3
-            dsNewGreen = 3
             VolcanoRed = 3
-            CorporateStyle = 4
-            dtTechnical = 4
-            dsNewRed = 4
             TurquoiseBlue = 4
-            TechnicalStyle = 5
-            dtBrilliant = 5
-            dsNewDark = 5
             NeutralGray = 5
-            VioletStyle = 6
-            dtMetallic = 6
-            dsNewLight = 6
             Logo = 6
-            ModernStyle = 7
-            dtBlue = 7
-            dsNewGrey = 7
             Matrix = 7
-            SpecialStyle = 8
-            dtSpecial = 8
-            dsSpecial = 8
             Special = 8
         End Enum
 
         ''' <summary>
-        ''' No/None prints only, Email/SendEmail mails only, PrintAndEmail/SendEmailToPartner does
-        ''' both. Print is the state left after an email-only send.
+        ''' No prints only, Email mails only, PrintAndEmail does both, and SendEmailSilently mails
+        ''' without changing whether Excel is shown. Print is the state left after an email-only
+        ''' send.
         ''' </summary>
         Public Enum PrintAndSendEmail
             No = 0
-            None = 0
             Print = 1
             Email = 2
-            SendEmail = 2
             PrintAndEmail = 3
-            SendEmailToPartner = 3
             SendEmailSilently = 4
         End Enum
 
         Public Enum TLanguage
             lgBulgarian
             lgRussian
-            Russian = lgRussian
             lgUkrainian
             lgMacedonian
             lgItalian
@@ -80,7 +51,6 @@ Namespace Common
             lgPortuguese
             lgRomanian
             lgGreek
-            cnGreek = lgGreek
             lgArabic
             lgGeorgian
             lgCzech
@@ -88,7 +58,6 @@ Namespace Common
             lgPolish
             lgSerbian
             lgTurkish
-            cnTurkish = lgTurkish
             English
             cnDutch
         End Enum
@@ -237,30 +206,6 @@ Namespace Common
             dbMySQL = 3
         End Enum
 
-        ''' <summary>
-        ''' The numbering of PrintCenter.TExternalElementType.
-        ''' </summary>
-        Public Enum TAttendanceDocumentType
-            adtCrystalDocument = 0
-            adtExcelDocument = 1
-            adtExternalApplication = 2
-            adtUserReportDocument = 3
-        End Enum
-
-        ''' <summary>
-        ''' dtUserDocument is PrintCenter.TDocumentAction.Choose.
-        ''' </summary>
-        Public Enum DocumentTypes
-            dtUserDocument = 2
-        End Enum
-
-        ''' <summary>
-        ''' PrintCenter.TDocumentAction.Print and Preview.
-        ''' </summary>
-        Public Enum DDPrintActions
-            dpaPrint = 0
-            dpaPreview = 1
-        End Enum
 #End Region
 
 #Region "Structures"

@@ -71,7 +71,7 @@ Namespace Common
                 Return text & " и " & SpellBulgarian(cents, True) & If(cents = 1, " стотинка", " стотинки")
             End If
 
-            If language = CommonModule.TLanguage.Russian AndAlso country = CommonModule.TCountry.Russia Then
+            If language = CommonModule.TLanguage.lgRussian AndAlso country = CommonModule.TCountry.Russia Then
                 Dim text As String = SpellRussian(whole) & " " & RussianForm(whole, "рубль", "рубля", "рублей")
                 If cents = 0 Then Return text & " ровно"
                 Return text & " " & cents.ToString("00") & " " & RussianForm(cents, "копейка", "копейки", "копеек")

@@ -7,6 +7,7 @@ Imports Telbebex.Controls
 Imports Telbebex.Common
 Imports Telbebex.Common.Serialization
 Imports Telbebex.Resources
+Imports TDocumentAction = Telbebex.PrintCenter.TDocumentAction
 
 #End Region
 
@@ -22,7 +23,6 @@ Public Class ChooseDocumentForm
 
 #Region " Class Methods "
 
-    ' PCMODS - 2
     Private m_dtDocuments As DataTable
 
     ''' <summary>
@@ -38,7 +38,6 @@ Public Class ChooseDocumentForm
         End Set
     End Property
 
-    ' PCMODS - 2
     Private m_entryID As Integer
 
     ''' <summary>
@@ -51,13 +50,12 @@ Public Class ChooseDocumentForm
         End Set
     End Property
 
-    ' PCMODS - 3
     ' Try and find the document name in resources
     Private Sub LoadDocuments()
-        ' Only rows whose Action is dtUserDocument become nodes. All other rows are left
+        ' Only rows whose Action is Choose become nodes. All other rows are left
         ' untouched, here and in SaveTable.
         For Each dr As DataRow In m_dtDocuments.Rows
-            If CInt(dr("Action")) = DocumentTypes.dtUserDocument Then
+            If CInt(dr("Action")) = TDocumentAction.Choose Then
                 Dim sDocumentName As String = String.Empty
                 Dim visualStyle As TDocStyles
 
@@ -68,7 +66,7 @@ Public Class ChooseDocumentForm
 
                     If m_cache.DocumentDetails(path).Name IsNot Nothing AndAlso
                         m_cache.DocumentDetails(path).Name <> String.Empty AndAlso
-                        m_cache.DocumentDetails(path).VisualStyle <> TDocStyles.dsUndefined Then
+                        m_cache.DocumentDetails(path).VisualStyle <> TDocStyles.Undefined Then
                         With m_cache.DocumentDetails(path)
                             sDocumentName = .Name
                             visualStyle = .VisualStyle
@@ -82,34 +80,34 @@ Public Class ChooseDocumentForm
                         End If
 
                         Select Case visualStyle
-                            Case TDocStyles.dsNewDefault
+                            Case TDocStyles.DesertYellow
                                 sDocumentName &= " (" & Dictionary.GetResource("strDocStyle01") & ")"
 
-                            Case TDocStyles.dsNewBlue
+                            Case TDocStyles.ForestGreen
                                 sDocumentName &= " (" & Dictionary.GetResource("strDocStyle02") & ")"
 
-                            Case TDocStyles.dsNewGreen
+                            Case TDocStyles.VolcanoRed
                                 sDocumentName &= " (" & Dictionary.GetResource("strDocStyle03") & ")"
 
-                            Case TDocStyles.dsNewRed
+                            Case TDocStyles.TurquoiseBlue
                                 sDocumentName &= " (" & Dictionary.GetResource("strDocStyle04") & ")"
 
-                            Case TDocStyles.dsNewDark
+                            Case TDocStyles.NeutralGray
                                 sDocumentName &= " (" & Dictionary.GetResource("strDocStyle05") & ")"
 
-                            Case TDocStyles.dsNewLight
+                            Case TDocStyles.Logo
                                 sDocumentName &= " (" & Dictionary.GetResource("strDocStyle06") & ")"
 
-                            Case TDocStyles.dsNewGrey
+                            Case TDocStyles.Matrix
                                 sDocumentName &= " (" & Dictionary.GetResource("strDocStyle07") & ")"
 
-                            Case TDocStyles.dsSpecial
+                            Case TDocStyles.Special
                                 sDocumentName &= " (" & Dictionary.GetResource("strSpecial") & ")"
                         End Select
                     End If
                 End If
 
-                If visualStyle <> TDocStyles.dsUndefined Then
+                If visualStyle <> TDocStyles.Undefined Then
                     ' Type is used as the image index: 0 document, 1 Excel, 2 cubes, in ImageList1
                     ' order.
                     Dim subNode As New TreeNode(sDocumentName, CInt(dr("Type")), CInt(dr("Type")))
@@ -139,15 +137,15 @@ Public Class ChooseDocumentForm
 
     ''' <summary>
     ''' A checked row gets value, and an unchecked row, or one with no node, gets -1. After this the
-    ''' row no longer equals dtUserDocument, so a second call skips it.
+    ''' row no longer equals Choose, so a second call skips it.
     ''' </summary>
     Private Sub SaveTable(ByVal value As Integer)
         For Each dr As DataRow In m_dtDocuments.Rows
-            If CInt(dr("Action")) = DocumentTypes.dtUserDocument Then
+            If CInt(dr("Action")) = TDocumentAction.Choose Then
                 If IsDocumentChecked(CInt(dr("Document_Id"))) Then
                     dr("Action") = CStr(value)
                 Else
-                    dr("Action") = "-1"
+                    dr("Action") = CStr(TDocumentAction.None)
                 End If
             End If
         Next
@@ -158,8 +156,8 @@ Public Class ChooseDocumentForm
     ''' </summary>
     Private Sub SaveTableWithEmptyDocs()
         For Each dr As DataRow In m_dtDocuments.Rows
-            If CInt(dr("Action")) = DocumentTypes.dtUserDocument Then
-                dr("Action") = "-1"
+            If CInt(dr("Action")) = TDocumentAction.Choose Then
+                dr("Action") = CStr(TDocumentAction.None)
             End If
         Next
     End Sub
@@ -302,7 +300,7 @@ Public Class ChooseDocumentForm
         If NoDocumentSelection() Then
             MIMessageBox.Show(Dictionary.GetResource("strNoSelectedDocumentsWarning"), Dictionary.GetResource("strWarning"), MIMessageBox.MIMessageBoxButtons.OK, MIMessageBox.MIMessageBoxIcon.Warning)
         Else
-            SaveTable(DDPrintActions.dpaPrint)
+            SaveTable(TDocumentAction.Print)
             Me.DialogResult = Windows.Forms.DialogResult.OK
 
             Me.Close()
@@ -313,7 +311,7 @@ Public Class ChooseDocumentForm
         If NoDocumentSelection() Then
             MIMessageBox.Show(Dictionary.GetResource("strNoSelectedDocumentsWarning"), Dictionary.GetResource("strWarning"), MIMessageBox.MIMessageBoxButtons.OK, MIMessageBox.MIMessageBoxIcon.Warning)
         Else
-            SaveTable(DDPrintActions.dpaPreview)
+            SaveTable(TDocumentAction.Preview)
             Me.DialogResult = Windows.Forms.DialogResult.OK
 
             Me.Close()
@@ -322,7 +320,7 @@ Public Class ChooseDocumentForm
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnCancel.Click
         ' Esc also reaches here through CancelButton. Closing from the title bar does not, and
-        ' leaves the rows at dtUserDocument.
+        ' leaves the rows at Choose.
         SaveTableWithEmptyDocs()
 
         Me.DialogResult = Windows.Forms.DialogResult.Cancel
