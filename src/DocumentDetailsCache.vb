@@ -367,6 +367,7 @@ Public Class DocumentDetailsCache
 
 #Region "WriteDocumentDetails"
     Private Sub WriteDocumentDetails(ByVal details As PrintCenter.DocumentDetails, ByVal lastChange As DateTime)
+        ' Every caller holds the table's lock, which covers the whole write.
         ' Details with an empty Path are never stored.
         If Not m_cacheTable Is Nothing AndAlso details.Path <> String.Empty Then
             Dim rowx As DataRow = m_cacheTable.Rows.Find(details.Path)
@@ -387,11 +388,7 @@ Public Class DocumentDetailsCache
             ' milliseconds before comparing.
             rowx("LastChange") = lastChange.ToString(TimeStampDateTimeFormat, CultureInfo.InvariantCulture)
             rowx("Author") = details.Author
-            If newRow Then
-                SyncLock m_cacheTable
-                    m_cacheTable.Rows.Add(rowx)
-                End SyncLock
-            End If
+            If newRow Then m_cacheTable.Rows.Add(rowx)
         End If
     End Sub
 #End Region
