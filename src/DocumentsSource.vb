@@ -1436,7 +1436,7 @@ Public Class DocumentsSource
                 SQL =
                      String.Format(
                          "SELECT SUM(o.Qtty * {0}) FROM operations o LEFT JOIN goods g ON g.ID = o.GoodID {1}WHERE o.OperType = " &
-                         CInt(TOperType.TransferBetweenStores) & " AND o.Acct IN (" & GetParamsStatement(objNumbers) & ")",
+                         GetStoredOperType(operType) & " AND o.Acct IN (" & GetParamsStatement(objNumbers) & ")",
                          operFieldName, goodTable)
             ElseIf hasDiscount Then
                 SQL = String.Format("SELECT SUM(Qtty * {0}) FROM operations WHERE OperType = " & GetStoredOperType(operType) _
